@@ -1,0 +1,20 @@
+Option Strict On
+
+Imports System.Windows.Forms
+
+''' <summary>
+''' Lets a raw window handle be passed wherever an IWin32Window is expected.
+''' </summary>
+Public Class WindowWrapper : Implements IWin32Window
+    Private _hwnd As IntPtr
+
+    Public Sub New(ByVal handle As IntPtr)
+        _hwnd = handle
+    End Sub
+
+    Public ReadOnly Property Handle() As IntPtr Implements IWin32Window.Handle
+        Get
+            Return _hwnd
+        End Get
+    End Property
+End Class
