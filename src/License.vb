@@ -33,7 +33,7 @@ Public Class License
             With Datei
                 .Filter = "Lizenzdatei Name ((*.dat)|*.DAT|All files|*.*"
                 .FileName = OutputFile
-                If .ShowDialog = Windows.Forms.DialogResult.OK Then
+                If .ShowDialog = DialogResult.OK Then
                     LicenseSettings.sLizenzAnfrageStartInfo = CodeString(StringErgaenzen(FolderAlleUserSettings, "Software Lizenzanfrage NET Version"), CodeKey)
                     LicenseSettings.sSoftwareschluessel = CodeString(StringErgaenzen(FolderAlleUserSettings, LicenseData.SoftwareKey), CodeKey)
                     LicenseSettings.sDongleID = CodeString(StringErgaenzen(FolderAlleUserSettings, LicenseData.DongleID), LicenseData.SoftwareKey)

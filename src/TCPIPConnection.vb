@@ -40,6 +40,11 @@ Public Class TCPIPConnection
     Private WithEvents MyActionTimer As New Timers.Timer
     Private WithEvents MyErrorTimer As New Timers.Timer
     Private ErrorMessageFileExixts As Boolean
+    Private clientForCommunication As Net.Sockets.TcpClient
+    Private stream As Net.Sockets.NetworkStream
+    Private streamw As StreamWriter
+    Private streamr As StreamReader
+    Private IsPossibleToConnect As Boolean
 
     Private Declare Ansi Function GetPrivateProfileStringA Lib "kernel32.dll" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Private Declare Ansi Function WritePrivateProfileStringA Lib "kernel32.dll" (ByVal lpSection As String, ByVal lpSetting As String, ByVal lpValue As String, ByVal lpFileName As String) As Integer

@@ -16,7 +16,9 @@ Public Class cString
 	Public Function StringCode(ByVal FolderAlleUserSettings As String, ByVal MyString As String, ByVal CodeKey As Integer) As String
 
 		Try
-			Return StringCodierenEnkodieren.CodeString(MyString & "=", CodeKey)
+			' Coded as the licence files code a line: padded to 50 characters, the final "=" left out.
+			Dim Coded As String = StringCodierenEnkodieren.CodeString(StringErgaenzen(FolderAlleUserSettings, MyString), CodeKey)
+			Return Left(Coded, Coded.Length - 1)
 		Catch ex As Exception
 			mdlFunktionen.DebugdateiSchreibenUndSchliessen(ex.StackTrace, FolderAlleUserSettings)
 		End Try

@@ -83,6 +83,78 @@ Module mdlFunktionen
         Return False
     End Function
 
+    ''' <summary>
+    ''' The dongle's ID in hex, "0" where no dongle is plugged. Where PC-DMIS does not run, the
+    ''' notice is shown and "False" is returned.
+    ''' </summary>
+    Public Function DongleID(ByVal FolderAlleUserSettings As String, ByVal MSGBOXInfoString As String) As String
+        Try
+            If APPOpen(FolderAlleUserSettings, "PCDLRN") = False Then
+                InfoPCDMISNichtAktiv(FolderAlleUserSettings, MSGBOXInfoString)
+                Return CStr(False)
+            End If
+            Dim PCDApp As PCDLRN.Application = GetObject("", "PCDLRN.Application")
+            Return Hex(PCDApp.PortLock.LockID)
+        Catch ex As Exception
+            DebugdateiSchreibenUndSchliessen(ex.StackTrace, FolderAlleUserSettings)
+        End Try
+        Return CStr(False)
+    End Function
+
+    ''' <summary>
+    ''' The running PC-DMIS's version: "Major", "Minor", or both as "Major.Minor". Nothing where
+    ''' PC-DMIS does not run.
+    ''' </summary>
+    Public Function PCDVersion(ByVal FolderAlleUserSettings As String, ByVal MajorOrMinor As String) As String
+        Try
+            If APPOpen(FolderAlleUserSettings, "PCDLRN") = False Then Return Nothing
+            Dim PCDApp As PCDLRN.Application = GetObject("", "PCDLRN.Application")
+            Select Case MajorOrMinor
+                Case "Major"
+                    Return CStr(PCDApp.MajorVersion)
+                Case "Minor"
+                    Return CStr(PCDApp.MinorVersion)
+                Case Else
+                    Return PCDApp.MajorVersion & "." & PCDApp.MinorVersion
+            End Select
+        Catch ex As Exception
+            DebugdateiSchreibenUndSchliessen(ex.StackTrace, FolderAlleUserSettings)
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' True where a demo-dongle list (*.cdl in APPPath) holds LicenseSettings.PortlockID. Its first
+    ''' line is the expiry date and goes into LicenseSettings.Ablaufdatum.
+    ''' </summary>
+    Public Function IsDemoDongle(ByVal APPPath As String, ByVal FolderAlleUserSettings As String) As Boolean
+        Try
+            For Each DemoList As String In Directory.GetFiles(APPPath, "*.cdl")
+                Dim Lines() As String = File.ReadAllLines(DemoList)
+                For i As Integer = 0 To Lines.Length - 1
+                    Dim Entschluesselt As String = Trim(cls_StringCodierenEnkodieren.Decrypt(Lines(i), &H9A))
+                    Entschluesselt = Trim(cls_StringCodierenEnkodieren.Decrypt(Entschluesselt, 21))
+                    If i = 0 Then
+                        LicenseSettings.Ablaufdatum = Entschluesselt
+                    ElseIf LicenseSettings.PortlockID.ToLower = Entschluesselt.ToLower Then
+                        Return True
+                    End If
+                Next
+            Next
+        Catch ex As Exception
+            DebugdateiSchreibenUndSchliessen(ex.StackTrace, FolderAlleUserSettings)
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' The date read in the first culture, written as a short date of the second.
+    ''' </summary>
+    Public Function ConvertDateTimeToCulture(ByVal DateString As String, ByVal FromCultureName As String, ByVal ToCultureName As String) As String
+        Dim ReadDate As Date = Date.Parse(DateString, New System.Globalization.CultureInfo(FromCultureName))
+        Return ReadDate.ToString("d", New System.Globalization.CultureInfo(ToCultureName))
+    End Function
+
     Public Sub InfoPCDMISNichtAktiv(ByVal FolderAlleUserSettings As String, Optional ByVal MessageString As String = Nothing, Optional ByVal MessageTitel As String = Nothing)
         Try
             ' Only Nothing selects the default notice. An empty string shows an empty box.

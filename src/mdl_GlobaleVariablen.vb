@@ -5,7 +5,8 @@ Imports Microsoft.Win32
 Imports VB = Microsoft.VisualBasic
 Imports System.Runtime.InteropServices
 
-Module mdl_GlobaleVariablen
+Namespace Lizenz
+Module LicenseSettings
 
   Public PCD_App As PCDLRN.Application
   Public PCD_Cmd As PCDLRN.Command             ' Einzelkommandos wie DataExt usw.
@@ -90,3 +91,4 @@ Module mdl_GlobaleVariablen
   Public APPAdresse As String
 
 End Module
+End Namespace
