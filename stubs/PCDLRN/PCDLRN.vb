@@ -104,8 +104,9 @@ Public Class PartProgram
     End Sub
 End Class
 
-Public Class Commands
-    Friend ReadOnly List As New List(Of Command)
+''' <summary>A collection counted from 1, as PC-DMIS's collections are.</summary>
+Public Class Items(Of T)
+    Friend ReadOnly List As New List(Of T)
 
     Public ReadOnly Property Count As Integer
         Get
@@ -113,9 +114,13 @@ Public Class Commands
         End Get
     End Property
 
-    Public Function Item(ByVal Index As Integer) As Command
+    Public Function Item(ByVal Index As Integer) As T
         Return List(Index - 1)
     End Function
+End Class
+
+Public Class Commands
+    Inherits Items(Of Command)
 End Class
 
 Public Class Command
@@ -171,18 +176,8 @@ Public Class FeatCmd
 End Class
 
 Public Class Probes
-    Friend ReadOnly List As New List(Of Probe)
+    Inherits Items(Of Probe)
     Public Visible As Boolean = True
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
-    Public Function Item(ByVal Index As Integer) As Probe
-        Return List(Index - 1)
-    End Function
 End Class
 
 Public Class Probe
@@ -198,17 +193,7 @@ Public Class Probe
 End Class
 
 Public Class Tips
-    Friend ReadOnly List As New List(Of Tip)
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
-    Public Function Item(ByVal Index As Integer) As Tip
-        Return List(Index - 1)
-    End Function
+    Inherits Items(Of Tip)
 End Class
 
 Public Class Tip
