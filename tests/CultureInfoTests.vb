@@ -16,8 +16,7 @@ Public Class CultureInfoTests
 
     <Fact>
     Public Sub AnUnknownCultureIsLoggedAndLeavesTheCultureAsItWas()
-        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "EngineTests-" & Guid.NewGuid().ToString()) & "/"
-        IO.Directory.CreateDirectory(Folder)
+        Dim Folder As String = NewFolder()
         Dim Before As String = Thread.CurrentThread.CurrentCulture.Name
         Using Shown As New Boxes
             Assert.Equal(Before, New CultureInfo().SetCulture(Folder, "no-such-culture-xx").Name)
