@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Closes, from another thread, the message boxes and dialogs that the library shows, and records
-''' each as "title|text". Tests run one at a time, since a box blocks the thread that shows it.
+''' each as "title|text", through its OK button (or with the answer OK). Tests run one at a time,
+''' since a box blocks the thread that shows it.
 ''' </summary>
 Public Class Boxes
     Implements IDisposable
@@ -35,7 +36,11 @@ Public Class Boxes
         SyncLock Shown
             Shown.Add(Box.Text & "|" & If(Text Is Nothing, "", Text.GetValue(Box)))
         End SyncLock
-        Box.DialogResult = DialogResult.OK
+        If Box.AcceptButton Is Nothing Then
+            Box.DialogResult = DialogResult.OK
+        Else
+            Box.AcceptButton.PerformClick()
+        End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
