@@ -43,10 +43,9 @@ int GetWindow(int hWnd, int wCmd) {
     unsigned int count;
     Window *windows = top_level_windows(&count);
     int found = 0;
-    for (unsigned int i = 0; i < count; i++) {
-        if (wCmd == 0) { found = (int)windows[0]; break; }
-        if (wCmd == 2 && windows[i] == (Window)hWnd) { found = i + 1 < count ? (int)windows[i + 1] : 0; break; }
-    }
+    if (wCmd == 0 && count > 0) found = (int)windows[0];
+    for (unsigned int i = 0; wCmd == 2 && i + 1 < count; i++)
+        if (windows[i] == (Window)hWnd) { found = (int)windows[i + 1]; break; }
     if (windows) XFree(windows);
     return found;
 }
