@@ -351,19 +351,19 @@ Public Class TCPIPConnection
             Dim ErrorFile As String = String.Empty
             Select Case True
                 Case ppssSupervisor.Count > 0 AndAlso ppssPreSetAndMeasure.Count > 0
-                    If Split(Settings.PresetAndMeasure.sVersion, ".")(0) <= CStr(4) Then
+                    If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         ErrorFile = ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\PCDMIS\" & ConnectionSettingsFromSupervisor.Files.CMMError
                     End If
                 Case ppssSupervisor.Count = 0 AndAlso ppssPreSetAndMeasure.Count > 0
-                    If Split(Settings.PresetAndMeasure.sVersion, ".")(0) >= CStr(5) Then
+                    If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         ErrorFile = ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.CMMError
                     End If
             End Select
             If File.Exists(ErrorFile) Then
                 If ErrorMessageFileExixts = False Then
+                    ErrorMessageFileExixts = True
                     Dim FileIsRead As Boolean = ReadAndSendCurrentInformation(ErrorFile, "CMM Error" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
                 End If
-                ErrorMessageFileExixts = True
 
             Else
                 ErrorMessageFileExixts = False
@@ -592,12 +592,12 @@ Public Class TCPIPConnection
             Dim ppss1() As Process = Process.GetProcessesByName(output.PresetAndMeasure.APPName)
             Select Case True
                 Case ppss.Count > 0 AndAlso ppss1.Count > 0
-                    If Split(output.PresetAndMeasure.sVersion, ".")(0) <= CStr(4) Then
+                    If Val(Split(output.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         output.PresetAndMeasure.Paths.Robot = output.Supervisor.Paths.Robot
                         output.PresetAndMeasure.Paths.PCDMIS = output.Supervisor.Paths.PCDMIS
                     End If
                 Case ppss.Count = 0 AndAlso ppss1.Count > 0
-                    If Split(output.PresetAndMeasure.sVersion, ".")(0) >= CStr(5) Then
+                    If Val(Split(output.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         output.Supervisor.sVersion = Nothing
                         output.Supervisor.sDate = Nothing
                         output.Supervisor.Paths.Robot = output.PresetAndMeasure.Paths.Robot
@@ -626,11 +626,11 @@ Public Class TCPIPConnection
             Dim ppss1() As Process = Process.GetProcessesByName(Settings.PresetAndMeasure.APPName)
             Select Case True
                 Case ppss.Count > 0 AndAlso ppss1.Count > 0
-                    If Split(Settings.PresetAndMeasure.sVersion, ".")(0) <= CStr(4) Then
+                    If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         AboveVersion5Running = GetSetting("Supervisor DE", "AUTOCell", "Activ_SUPERVISOR", CStr(False))
                     End If
                 Case ppss.Count = 0 AndAlso ppss1.Count > 0
-                    If Split(Settings.PresetAndMeasure.sVersion, ".")(0) >= CStr(5) Then
+                    If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         AboveVersion5Running = True 'PreseAndMeasure works always with the Robot based COmmunication
                     End If
             End Select
