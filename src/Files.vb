@@ -407,6 +407,13 @@ Public Class Files
                     .Save(File)
                     Return True
                 Else
+                    ' A missing section becomes the last child of the root, holding the key.
+                    Dim newSection As XmlNode = .CreateNode(Xml.XmlNodeType.Element, Section, "")
+                    Dim newNode As XmlNode = .CreateNode(Xml.XmlNodeType.Element, Key, "")
+                    newNode.InnerText = Value
+                    newSection.AppendChild(newNode)
+                    .DocumentElement.AppendChild(newSection)
+                    .Save(File)
                     Return True
                 End If
 
@@ -510,12 +517,12 @@ Public Class Files
                                     OldFileStringList = NewFileData.NewFileStringList
 
                                 ' The new key goes directly below each line that contains "[" &
-                                ' Section & "]" verbatim, e.g. "[Meas]" followed by "Port=5".
+                                ' Section & "]" ignoring case, e.g. "[Meas]" followed by "Port=5".
                                 Case (Not NewFileData.KeyExists And NewFileData.AreaExists)
                                     ' Neuer Key notwendig
                                     For NewFileStringCounter As Integer = 0 To NewFileData.NewFileStringList.Count - 1
                                         ' Find in oder Datei Section
-                                        If NewFileData.NewFileStringList(NewFileStringCounter).Contains("[" & Section & "]") Then
+                                        If NewFileData.NewFileStringList(NewFileStringCounter).ToUpper.Contains(("[" & Section & "]").ToUpper) Then
                                             ' Old
                                             OldFileStringList.Add(NewFileData.NewFileStringList(NewFileStringCounter))
                                             ' Neuer key
@@ -588,6 +595,10 @@ Public Class Files
 
                 Case True ' Write a file in XML format.
 
+                    ' Spaces are removed from both names, as the reader does: Section "Last Job"
+                    ' gives <LastJob>.
+                    Section = Section.Replace(" ", "")
+                    Key = Key.Replace(" ", "")
                     Dim NewFile As String = String.Empty
                     Dim XMLFileExists As Boolean = False
 

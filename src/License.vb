@@ -115,11 +115,10 @@ Public Class License
         Try
             Try
                 Select Case PortlockID
-                    Case 0
-                        Return False
-                    Case Else
-                        Dim blub As Boolean = CBool(PortlockID)
+                    Case CStr(True), CStr(False)
                         Return True
+                    Case Else
+                        Return False
                 End Select
             Catch ex As Exception
                 Return False

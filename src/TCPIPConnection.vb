@@ -429,7 +429,7 @@ Public Class TCPIPConnection
     Private Function IsComplitlyString(befehl As String) As Boolean
         Try
             Dim s = Split(befehl, ConnectionSettingsFromSupervisor.CommandTypeSeparator)
-            Dim Anfangsteil = Split(befehl, "<<:")
+            Dim Anfangsteil = Split(befehl, ConnectionSettingsFromSupervisor.CommandEndString)
             Dim AnfangKomplett As Boolean = False
             Dim EndeKomplett As Boolean = False
             If s.Length > 1 Then
@@ -1157,6 +1157,7 @@ Public Class TCPIPConnection
             stream.Close()
             streamw.Close()
             streamr.Close()
+            Return True
         Catch ex As Exception
 
         End Try

@@ -608,8 +608,8 @@ Public Class UserAccessRights
             Dim FileFolderobject As System.IO.DirectoryInfo
             FileFolderobject = New IO.DirectoryInfo(AllFileFolderPropperties.PassedFullPathOrFile)
             Dim Attri As Boolean = True
-            ' Tests the text of the attributes, e.g. "ReadOnly, Directory". A file is recognised
-            ' only through its Archive flag.
+            ' Tests the text of the attributes, e.g. "ReadOnly, Directory". An existing file is
+            ' recognised by its existence as a file.
             If Attri = FileFolderobject.Attributes.ToString.Contains(IO.FileAttributes.Directory.ToString) Then
                 AllFileFolderPropperties.StringType = "Path"
                 If Right(AllFileFolderPropperties.PassedFullPathOrFile, 1) <> "\" Then
@@ -617,7 +617,7 @@ Public Class UserAccessRights
                 End If
                 AllFileFolderPropperties.FullDirectoryOrFilePath = AllFileFolderPropperties.PassedFullPathOrFile
                 AllFileFolderPropperties.FileOrPathExists = True
-            ElseIf Attri = FileFolderobject.Attributes.ToString.Contains(IO.FileAttributes.Archive.ToString) Then
+            ElseIf Attri = IO.File.Exists(AllFileFolderPropperties.PassedFullPathOrFile) Then
                 AllFileFolderPropperties.StringType = "File"
                 AllFileFolderPropperties.FileOrPathExists = True
                 ' For example, "C:\a\b.txt" gives "C:\a\".

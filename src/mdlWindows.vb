@@ -29,7 +29,7 @@ Module mdlWindows
                 Dim BottomDisplay As Integer = TopDisplay + Screen.AllScreens(n).WorkingArea.Height
 
                 If Left >= LeftDisplay And Left < RightDisplay AndAlso
-                   Top >= TopDisplay And Top <= BottomDisplay Then
+                   Top >= TopDisplay And Top < BottomDisplay Then
                     Return n
                 End If
             Next

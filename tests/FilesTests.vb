@@ -53,10 +53,12 @@ Public Class FilesTests
         MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Meas", "Host", "cmm")
         MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Meas", "port", "6")
         MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Robot", "Active", "True")
-        Assert.Equal({"[Meas]", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, IO.File.ReadAllText(File).Split({vbCrLf}, StringSplitOptions.None))
+        Assert.True(MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "meas", "Mode", "auto"))
+        Assert.Equal("auto", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Meas", "Mode"))
+        Assert.Equal({"[Meas]", "Mode=auto", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, IO.File.ReadAllText(File).Split({vbCrLf}, StringSplitOptions.None))
         Assert.True(MyFiles.IsUTF8File(Folder, File))
         Assert.False(MyFiles.IsXMLFile(Folder, File))
-        Assert.Equal({"[Meas]", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, MyFiles.Get_Setting_List_From_INI_UTF8File(Folder, File))
+        Assert.Equal({"[Meas]", "Mode=auto", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, MyFiles.Get_Setting_List_From_INI_UTF8File(Folder, File))
     End Sub
 
     <Fact>
@@ -81,6 +83,13 @@ Public Class FilesTests
         Assert.Equal("<LastJob><Name>C</Name><Port>5</Port></LastJob>", Document.Root.Elements().Single().ToString(SaveOptions.DisableFormatting))
         Assert.Equal("C", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Last Job", "Name"))
         Assert.Equal("none", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "LastJob", "Host", "none"))
+        Using Shown As New Boxes
+            Assert.True(MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Machine", "Serial No", "CMM 1", WriteXMLFormat:=True))
+            Assert.Equal("CMM 1", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Machine", "Serial No"))
+            MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, Folder & "New.xml", "Last Job", "Part No", "P7", WriteXMLFormat:=True)
+            Assert.Equal("P7", MyFiles.Read_INI_Setting_UTF8File(Folder, Folder & "New.xml", "Last Job", "Part No"))
+            Assert.Empty(Shown.Shown)
+        End Using
 
         Dim IniFile As String = Folder & "Old.ini"
         IO.File.WriteAllText(IniFile, "[Meas]" & vbCrLf & "Port=5" & vbCrLf)

@@ -34,6 +34,12 @@ Public Class LicenseTests
             Assert.Matches("^" & Regex.Escape(Environment.MachineName) & "\|[0-9]+\|-1$", Data.DongleID)
         End Using
 
+        Using New PcDmisProcess("305419896")
+            Dim Data = Licence.ReadLicenseOrLicenseRequestFile("Licence", Folder, Folder, 33, 4711, 5, Comments)
+            Assert.False(Data.Valid)
+            Assert.Equal("12345678", Data.DongleID)
+        End Using
+
         Using Running As New PcDmisProcess("11259375"), Shown As New Boxes
             IO.File.WriteAllLines(Folder & "Demo.cdl", {"31.12.2030", "123456"}.Select(Function(Line) cls_StringCodierenEnkodieren.Encrypt(cls_StringCodierenEnkodieren.Encrypt(Line, 21), &H9A)))
             Assert.False(Licence.ReadLicenseOrLicenseRequestFile("Licence", Folder, Folder, 33, 4711, 5, Comments).Valid)

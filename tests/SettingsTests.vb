@@ -62,7 +62,7 @@ Public Class UserAccessRightsTests
     End Sub
 
     <Fact>
-    Public Sub TakeAllFileFolderProppertiesDescribesAFolder()
+    Public Sub TakeAllFileFolderProppertiesDescribesAFolderAndAFile()
         Dim Folder As String = NewFolder().TrimEnd("/"c)
         Dim Informations As New UserAccessRights.FileInformations With {.PassedFullPathOrFile = Folder}
         Assert.True(Rights.TakeAllFileFolderPropperties(Informations))
@@ -70,6 +70,11 @@ Public Class UserAccessRightsTests
         Assert.Equal(Folder & "\", Informations.FullDirectoryOrFilePath)
         Assert.True(Informations.FileOrPathExists)
         Assert.True(Informations.RootExists)
+        IO.File.WriteAllText(Folder & "/a.prg", "")
+        Informations = New UserAccessRights.FileInformations With {.PassedFullPathOrFile = Folder & "/a.prg"}
+        Assert.True(Rights.TakeAllFileFolderPropperties(Informations))
+        Assert.Equal({"File", Folder & "\"}, {Informations.StringType, Informations.FullDirectoryOrFilePath})
+        Assert.True(Informations.FileOrPathExists)
     End Sub
 
 End Class

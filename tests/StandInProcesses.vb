@@ -45,7 +45,8 @@ End Class
 
 ''' <summary>
 ''' Runs the measuring application's stand-in (the native program of that name beside the tests)
-''' while it lives, once it has recorded its folder, so that the application counts as running.
+''' from another folder while it lives, once it has recorded its own folder, so that the application
+''' counts as running.
 ''' </summary>
 Public Class MeasuringApplicationProcess
     Implements IDisposable
@@ -54,8 +55,8 @@ Public Class MeasuringApplicationProcess
     Private ReadOnly Program As Process
 
     Public Sub New()
-        Program = Process.Start(New ProcessStartInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Name)) With {.UseShellExecute = False})
-        WaitFor(Function() Process.GetProcessesByName(Name).Length > 0 AndAlso GetSetting(Name, "Startup", "Path").TrimEnd("/"c) = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c))
+        Program = Process.Start(New ProcessStartInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Name)) With {.UseShellExecute = False, .WorkingDirectory = IO.Path.GetTempPath()})
+        Assert.True(WaitFor(Function() Process.GetProcessesByName(Name).Length > 0 AndAlso GetSetting(Name, "Startup", "Path").TrimEnd("/"c) = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)))
     End Sub
 
     ''' <summary>Waits until the condition holds, at most the seconds; tells whether it holds.</summary>

@@ -39,7 +39,7 @@ Public Class TcpIpConnectionTests
         Connect()
         Assert.True(Client.StartMonitoringTCPIPConnectionToJobManager("127.0.0.1", Manager.Port))
         Assert.True(WaitFor(Function() Client.IsSupervisorConnectedToServer()))
-        Client.StopConnectingAsClient()
+        Assert.True(Client.StopConnectingAsClient())
         Assert.True(WaitFor(Function() Not Client.IsSupervisorConnectedToServer()))
         Assert.False(New TCPIPConnection().TCPIPDataExchaneConnected(Properties(JobManagerProcess.FreePort())))
     End Sub
@@ -89,6 +89,18 @@ Public Class TcpIpConnectionTests
             Assert.Equal("[Action type]" & vbCrLf & "Action=Goto Home Position" & vbCrLf, FileText(Robot & "CMMAction.ini"))
             IO.File.WriteAllText(Robot & "StatusAnswer.ini", "[Status type]" & vbCrLf)
             Assert.Equal("CMM Status;<<:", Manager.NextLine())
+
+            Assert.True(Client.StopConnectingAsClient())
+            IO.File.Delete(Robot & "StatusRequest.ini")
+            Using Other As New JobManagerProcess
+                Dim EndSettings = Properties(Other.Port)
+                EndSettings.CommandEndString = "#END"
+                Assert.True(Client.TCPIPDataExchaneConnected(EndSettings))
+                Assert.Equal("ONLINE", Other.NextLine())
+                Other.Send("CMM Status Request;HAND#END")
+                Assert.Equal("Received", Other.NextLine())
+                Assert.Equal("[Status type]" & vbCrLf & "Status=HAND" & vbCrLf, FileText(Robot & "StatusRequest.ini"))
+            End Using
         End Using
     End Sub
 

@@ -79,6 +79,7 @@ Public Class WindowsTests
         Assert.Equal(Screen.AllScreens.Select(Function(s) s.WorkingArea), Areas.Select(Function(a) New Rectangle(a.Left, a.Top, a.Width, a.Height)))
         Assert.Equal(0, Screens.CurScreenForUsedForm(Folder, Areas(0).Left + 10, Areas(0).Top + 10))
         Assert.Null(Screens.CurScreenForUsedForm(Folder, -50000, -50000))
+        Assert.Null(Screens.CurScreenForUsedForm(Folder, Areas(0).Left + 10, Areas(0).Top + Areas(0).Height))
     End Sub
 
     <Fact>
