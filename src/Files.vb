@@ -380,42 +380,35 @@ Public Class Files
                 .Load(File)
                 Dim Search As Boolean = False
 
-                ' Item returns the first child element with that name, or Nothing.
-                If Not IsNothing(.DocumentElement.Item(Section)) Then
-
-                    ' Check Section for Key
-                    For Each n As XmlNode In .DocumentElement.Item(Section)
-
-                        ' Names compare case-sensitively, and only direct children of the section
-                        ' are searched. The first match is saved and the method returns, so later
-                        ' duplicates stay unchanged.
-                        If n.Name = Key Then
-                            ' Wenn Key vorhanden, Value ergänzen
-                            n.InnerText = Value.ToString
-                            .Save(File)
-                            Return True
-                        End If
-
-                    Next
-
-                    ' Falls Key nicht vorhanden diesen und Value ergänzen
-                    Dim newNode As XmlNode
-                    ' A missing key becomes the last child of the section, with no namespace.
-                    newNode = .CreateNode(Xml.XmlNodeType.Element, Key, "")
-                    newNode.InnerText = Value
-                    .DocumentElement.Item(Section).AppendChild(newNode)
-                    .Save(File)
-                    Return True
-                Else
-                    ' A missing section becomes the last child of the root, holding the key.
-                    Dim newSection As XmlNode = .CreateNode(Xml.XmlNodeType.Element, Section, "")
-                    Dim newNode As XmlNode = .CreateNode(Xml.XmlNodeType.Element, Key, "")
-                    newNode.InnerText = Value
-                    newSection.AppendChild(newNode)
-                    .DocumentElement.AppendChild(newSection)
-                    .Save(File)
-                    Return True
+                ' Item returns the first child element with that name, or Nothing. A missing section
+                ' becomes the last child of the root, and the key is added to it below.
+                If IsNothing(.DocumentElement.Item(Section)) Then
+                    .DocumentElement.AppendChild(.CreateNode(Xml.XmlNodeType.Element, Section, ""))
                 End If
+
+                ' Check Section for Key
+                For Each n As XmlNode In .DocumentElement.Item(Section)
+
+                    ' Names compare case-sensitively, and only direct children of the section
+                    ' are searched. The first match is saved and the method returns, so later
+                    ' duplicates stay unchanged.
+                    If n.Name = Key Then
+                        ' Wenn Key vorhanden, Value ergänzen
+                        n.InnerText = Value.ToString
+                        .Save(File)
+                        Return True
+                    End If
+
+                Next
+
+                ' Falls Key nicht vorhanden diesen und Value ergänzen
+                Dim newNode As XmlNode
+                ' A missing key becomes the last child of the section, with no namespace.
+                newNode = .CreateNode(Xml.XmlNodeType.Element, Key, "")
+                newNode.InnerText = Value
+                .DocumentElement.Item(Section).AppendChild(newNode)
+                .Save(File)
+                Return True
 
             End With
 
