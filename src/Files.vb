@@ -145,13 +145,13 @@ Public Class Files
     Public Function GetPathFromFullPartName(ByVal FolderAlleUserSettings As String, ByVal File As String) As String
 
         Try
-            ' Splits on the last path part and keeps what comes before its first occurrence.
+            ' Splits on "\" and keeps what comes before the last path part.
             ' "C:\Data\a.ini" gives "C:\Data\" with the trailing backslash; a name without "\"
             ' gives an empty string.
             Dim FileName() As String = Split(File, "\", -1, CompareMethod.Binary)
-            Dim Path() As String = Split(File, FileName(FileName.Length - 1), -1, CompareMethod.Binary)
+            Dim Path As String = Left(File, File.Length - FileName(FileName.Length - 1).Length)
 
-            Return Path(0)
+            Return Path
 
         Catch ex As Exception
 
@@ -260,9 +260,9 @@ Public Class Files
 
             For FileStringCounter As Integer = 0 To FileStringList.Count - 1
 
-                ' Any line holding both "[" and "]" counts as a header, even "Path=[x]", and ends
-                ' the current section.
-                Select Case FileStringList(FileStringCounter).Contains("[") And FileStringList(FileStringCounter).Contains("]")
+                ' A line starting with "[" and holding "]" counts as a header and ends the current
+                ' section; "Path=[x]" is a key line.
+                Select Case FileStringList(FileStringCounter).TrimStart.StartsWith("[") And FileStringList(FileStringCounter).Contains("]")
 
                     Case True
 
@@ -435,7 +435,8 @@ Public Class Files
     Public Function Write_INI_Setting_Into_FormatedFile(ByVal FolderAlleUserSettings As String, ByVal File As String, ByVal Section As String, ByVal Key As String, ByVal Value As String, Optional ByVal CodeNumber As Integer = 65001, Optional ByVal WriteXMLFormat As Boolean = False) As Boolean
 
         ' The INI path rewrites the whole file, while the XML path edits the file in place or
-        ' creates it. True is returned whenever no exception reaches the outer Catch.
+        ' creates it. True is returned whenever no exception reaches the outer Catch and an INI
+        ' file could be read and written.
         Try
 
             Select Case WriteXMLFormat
@@ -458,11 +459,12 @@ Public Class Files
                             Dim MyEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(CodeNumber)
 
                             Dim NotReadyForNewWrite As Boolean = True
+                            Dim WriteAttempts As Integer = 0
                             ' Daten schreiben
                             While NotReadyForNewWrite
 
+                                Dim IniStreamWriter As IO.StreamWriter = Nothing
                                 Try
-                                    Dim IniStreamWriter As IO.StreamWriter
                                     IniStreamWriter = New IO.StreamWriter(File, True, MyEncoding)
 
                                     For MyCounter As Integer = 0 To NewFileData.NewFileStringList.Count - 1
@@ -473,6 +475,12 @@ Public Class Files
                                     NotReadyForNewWrite = False
 
                                 Catch ex As Exception
+                                    ' A writer that did open is closed again. After ten failed
+                                    ' attempts, a tenth of a second apart, the setting is not written.
+                                    If Not IsNothing(IniStreamWriter) Then IniStreamWriter.Close()
+                                    WriteAttempts += 1
+                                    If WriteAttempts = 10 Then Return False
+                                    System.Threading.Thread.Sleep(100)
                                     NotReadyForNewWrite = True
                                 End Try
 
@@ -480,6 +488,9 @@ Public Class Files
 
                         Case True ' Eintrag vorhanden ersetzen oder neu anlegen
                             MyUTF8 = ReadUTF8File(FolderAlleUserSettings, File)
+                            ' Nothing means the file could not be read. It is then left as it is,
+                            ' instead of being rewritten without its other settings.
+                            If IsNothing(MyUTF8) Then Return False
                             ' Nun die gelesenen Daten zum Suchen nach dem SetionsEintrag vorbereiten
                             Dim FileStringList As List(Of String) = New List(Of String)
 
@@ -487,10 +498,9 @@ Public Class Files
                             ' class writes.
                             For LineString As Integer = 0 To Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary).Length - 1
                                 Dim MyLine As String = Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)(LineString)
-                                ' Only lines containing "[", "]" or "=" are kept, so blank lines
-                                ' and comment lines without those characters vanish from the
-                                ' rewritten file.
-                                If MyLine.Contains("[") Or MyLine.Contains("]") Or MyLine.Contains("=") Then
+                                ' Every line is kept, comment and blank lines included, but for
+                                ' the empty part after the last CRLF.
+                                If MyLine <> "" Or LineString < Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary).Length - 1 Then
                                     ' In die StringListe laden
                                     FileStringList.Add(Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)(LineString))
                                 End If
@@ -547,8 +557,8 @@ Public Class Files
                                 ' The Data file will be close, if it's open
                                 FileClosed = TryToCloseFile(File)
 
-                                ' The old file must go first because the writer below opens in
-                                ' append mode. A failed delete is ignored here.
+                                ' A failed delete is ignored here: the writer below replaces the
+                                ' old content.
                                 Try
                                     Kill(File)
                                     System.Threading.Thread.Sleep(10)
@@ -562,12 +572,13 @@ Public Class Files
                             Dim MyEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(CodeNumber)
 
                             Dim NotReadyForNewWrite As Boolean = True
+                            Dim WriteAttempts As Integer = 0
                             ' Daten schreiben
                             While NotReadyForNewWrite
 
+                                Dim IniStreamWriter As IO.StreamWriter = Nothing
                                 Try
-                                    Dim IniStreamWriter As IO.StreamWriter
-                                    IniStreamWriter = New IO.StreamWriter(File, True, MyEncoding)
+                                    IniStreamWriter = New IO.StreamWriter(File, False, MyEncoding)
 
                                     For MyCounter As Integer = 0 To NewFileData.NewFileStringList.Count - 1
                                         IniStreamWriter.Write(NewFileData.NewFileStringList(MyCounter) & vbCrLf)
@@ -577,6 +588,12 @@ Public Class Files
                                     NotReadyForNewWrite = False
 
                                 Catch ex As Exception
+                                    ' A writer that did open is closed again. After ten failed
+                                    ' attempts, a tenth of a second apart, the setting is not written.
+                                    If Not IsNothing(IniStreamWriter) Then IniStreamWriter.Close()
+                                    WriteAttempts += 1
+                                    If WriteAttempts = 10 Then Return False
+                                    System.Threading.Thread.Sleep(100)
                                     NotReadyForNewWrite = True
                                 End Try
 
@@ -601,6 +618,9 @@ Public Class Files
                         ' example an INI file, is replaced by a fresh XML document holding only
                         ' this one key. Its old contents are not carried over.
                         If Not IsXMLFile(FolderAlleUserSettings, File) Then
+
+                            ' A file that cannot be read at the moment is left as it is.
+                            If IsNothing(ReadUTF8File(FolderAlleUserSettings, File)) Then Return False
 
                             Dim NewFilePath As String = IO.Path.GetDirectoryName(File)
 
@@ -848,17 +868,17 @@ Public Class Files
                             ' Lines are trimmed before matching here, unlike in the writer.
                             myString = Trim(Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)(LineString))
 
-                            Select Case (myString.Contains("[") And myString.Contains("]"))
+                            Select Case (myString.StartsWith("[") And myString.Contains("]"))
 
                                 Case True
 
                                     Section_ = myString
                                     SectionFound = False
 
-                                    ' The section test is a substring match on the whole header
-                                    ' line, so Section "Meas" also hits "[Measurement]". The first
+                                    ' The whole name in brackets must match, ignoring case, so
+                                    ' Section "Meas" does not hit "[Measurement]". The first
                                     ' matching key line in file order wins.
-                                    If myString.ToUpper.Contains(Section.ToUpper) Then SectionFound = True
+                                    If myString.ToUpper.Contains(("[" & Section & "]").ToUpper) Then SectionFound = True
 
                                     Continue For
 
@@ -1023,18 +1043,19 @@ Public Class Files
 
             Next
 
+            OnErrorCounter = 0
             Return IniStringList
 
         Catch ex As Exception
             ' Return nothing
             OnErrorCounter += 1
             If OnErrorCounter < NumberOfAttemptsAtErrors Then
-                Get_Setting_List_From_INI_UTF8File(FolderAlleUserSettings, File)
+                Return Get_Setting_List_From_INI_UTF8File(FolderAlleUserSettings, File)
             End If
             OnErrorCounter = 0
         End Try
 
-        ' An empty list is returned whenever reading fails.
+        ' An empty list is returned when every attempt fails.
         Return New List(Of String)
 
     End Function

@@ -93,8 +93,8 @@ Public Class IniFile
 
 			End If
 
-			' Zielverzeichnis ermitteln ist dann das Verzeichnis der aktuellen Ini-Datei
-			Dim Ziel As String = System.IO.Path.GetDirectoryName(IniFile)
+			' Zielverzeichnis ist der Ordner, dessen Settings history oben geprüft und angelegt wurde
+			Dim Ziel As String = FolderAlleUserSettings
 			' Wenn kein Backslash vorhanden ist, anhängen
 			If Right(Ziel, 1) <> "\" Then Ziel = Ziel & "\"
 

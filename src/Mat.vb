@@ -65,7 +65,7 @@ Public Class Mat
 			Return PV
 
 		Catch ex As Exception
-			mdlFunktionen.DebugdateiSchreibenUndSchliessen(ex.StackTrace, "")
+			mdlFunktionen.DebugdateiSchreibenUndSchliessen(ex.StackTrace, FolderAlleUserSettings)
 		End Try
 
 		' Nothing for a Structure is the zero vector (0, 0, 0).

@@ -100,7 +100,7 @@ Public Class TCPIPConnection
                 End Select
             End If
         Catch ex As Exception
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Try
     End Sub
 
@@ -198,7 +198,13 @@ Public Class TCPIPConnection
     Private Function Receive() As String
         Try
             Try
-                Dim x As String = streamr.ReadLine().ToString
+                Dim x As String = streamr.ReadLine()
+                If IsNothing(x) Then
+                    ' The job manager has closed the connection: the client is closed too, which
+                    ' ends Listen.
+                    clientForCommunication.Close()
+                    Return ""
+                End If
                 Dim MakeDebug As Boolean = DebugFileInformationsAreReady("From Job Manager <server> << ", x)
                 Return x
             Catch ex As Exception
@@ -223,10 +229,13 @@ Public Class TCPIPConnection
         Try
             Dim tempLanguage As String = Globalization.CultureInfo.CurrentCulture.Name
             My.Application.ChangeCulture("en-US")
-            StatusPatameter.Type = Type
-            StatusPatameter.DescriptionString = DescriptionString & "|DLL Input|" & Format(Date.Now, "MM/dd/yyyy hh:mm:ss tt")
-            If StatusPatameters Is Nothing Then StatusPatameters = New System.Collections.Generic.List(Of StatusQueryParameter)
-            StatusPatameters.Add(StatusPatameter)
+            ' The listener and the timers add entries while UpdateAplicationSettings hands them on.
+            SyncLock Me
+                StatusPatameter.Type = Type
+                StatusPatameter.DescriptionString = DescriptionString & "|DLL Input|" & Format(Date.Now, "MM/dd/yyyy hh:mm:ss tt")
+                If StatusPatameters Is Nothing Then StatusPatameters = New System.Collections.Generic.List(Of StatusQueryParameter)
+                StatusPatameters.Add(StatusPatameter)
+            End SyncLock
             My.Application.ChangeCulture(tempLanguage)
             Return True
         Catch ex As Exception
@@ -656,6 +665,7 @@ Public Class TCPIPConnection
                                     If File.Exists(StatusRequestFileFullFilename) Then Kill(StatusRequestFileFullFilename)
                                     Rename(temporarystatusRequestFileFullFilename, StatusRequestFileFullFilename)
                                     'Wait until writing process has finished
+                                    MyStatusRequestTimer.Stop()
                                     MyStatusRequestTimer = New Timers.Timer
                                     With MyStatusRequestTimer
                                         .Interval = 100
@@ -1012,6 +1022,7 @@ Public Class TCPIPConnection
 
                                     If File.Exists(ProgramStartFileFullFilename) Then Kill(ProgramStartFileFullFilename)
                                     Rename(TemporaryProgramStartFileFullFilename, ProgramStartFileFullFilename)
+                                    MyEndTimer.Stop()
                                     MyEndTimer = New Timers.Timer
                                     With MyEndTimer
                                         .Interval = 1000
@@ -1030,6 +1041,7 @@ Public Class TCPIPConnection
                                     Rename(TemporaryCMMActionFileFullFilename, CMMActionFileFullFilename)
                                     Select Case command = "Goto Home Position"
                                         Case True
+                                            MyActionTimer.Stop()
                                             MyActionTimer = New Timers.Timer
                                             With MyActionTimer
                                                 .Interval = 100
@@ -1045,7 +1057,7 @@ Public Class TCPIPConnection
             End Select
             Return True
         Catch ex As Exception
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Try
         Return Nothing
     End Function
@@ -1371,7 +1383,9 @@ Public Class TCPIPConnection
                 End If
             End If
         Catch ex As Exception
-            System.Diagnostics.Debugger.Break()
+            ' A query that failed, e.g. on a busy request file, does not hold up the later ones.
+            StatusQueriesProcessIsOnGoing = False
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End Try
     End Sub
     Public Function MyCurFileName(ByVal LangStrIndex As Integer) As String
@@ -1394,7 +1408,7 @@ Public Class TCPIPConnection
 
     Public Function StartStatusQueryTimer(SettingsForAISettingsArea As Object, AutoCellCommunicationWords As Generic.List(Of String)) As Boolean
         Try
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
             ApplicationSettings = SettingsForAISettingsArea
             Language_Strings_For_AutoCellCommunicationWords = AutoCellCommunicationWords
 
@@ -1412,18 +1426,20 @@ Public Class TCPIPConnection
 
     Public Function UpdateAplicationSettings(ByRef SettingsForAISettingsArea As Object, ByRef AutoCellCommunicationWords As Generic.List(Of String)) As Object
         Try
-            If StatusPatameters Is Nothing = False Then
-                For Each DLLFile As StatusQueryParameter In StatusPatameters
-                    Select Case DLLFile.Type.ToUpper
-                        Case "HAND", "AUTO", "MOTORS ON", "IS ON HOME POSITION", "IS PART PROGRAM OPEN", "CMM ERROR STATE", "IS CMM READY", "ARE CHUCKS READY", "ARE PROBES READY"
-                            PrintCommDebugFile(DLLFile.Type & "=" & DLLFile.DescriptionString)
-                        Case Else
-                            PrintCommDebugFile(DLLFile.Type & DLLFile.DescriptionString)
-                    End Select
-                Next
+            SyncLock Me
+                If StatusPatameters Is Nothing = False Then
+                    For Each DLLFile As StatusQueryParameter In StatusPatameters
+                        Select Case DLLFile.Type.ToUpper
+                            Case "HAND", "AUTO", "MOTORS ON", "IS ON HOME POSITION", "IS PART PROGRAM OPEN", "CMM ERROR STATE", "IS CMM READY", "ARE CHUCKS READY", "ARE PROBES READY"
+                                PrintCommDebugFile(DLLFile.Type & "=" & DLLFile.DescriptionString)
+                            Case Else
+                                PrintCommDebugFile(DLLFile.Type & DLLFile.DescriptionString)
+                        End Select
+                    Next
 
-            End If
-            StatusPatameters = New Generic.List(Of StatusQueryParameter)
+                End If
+                StatusPatameters = New Generic.List(Of StatusQueryParameter)
+            End SyncLock
             ApplicationSettings = SettingsForAISettingsArea
             Language_Strings_For_AutoCellCommunicationWords = AutoCellCommunicationWords
             Return True
@@ -1435,7 +1451,7 @@ Public Class TCPIPConnection
 
     Public Function StopStatusQueryTimer() As Boolean
         Try
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
             If StatusQueryTimer Is Nothing = False Then
                 With StatusQueryTimer
                     .Stop()

@@ -103,8 +103,8 @@ Public Class UserAccessRights
     End Function
 
     ''' <summary>
-    ''' Judges from the rights masks on the folder as a whole, and FullControl in any rule is
-    ''' enough.
+    ''' Judges from the rights masks that the folder's rules allow the current user, and
+    ''' FullControl is enough.
     ''' </summary>
     Public Async Function PathPermissionAsync(fileOrPath As String, permissionType As String, Optional timeoutMs As Integer = 5000) As Task(Of Boolean)
         Try
@@ -123,9 +123,8 @@ Public Class UserAccessRights
 
             Dim takeDir As Boolean = False
 
-            ' The list holds the distinct rights masks of every rule on the folder, for any
-            ' account and for both Allow and Deny. Contains below matches whole mask values, not
-            ' single flags.
+            ' The list holds the distinct rights masks that the folder's rules allow the current
+            ' user. Contains below matches whole mask values, not single flags.
             Dim lst As List(Of FileSystemRights) = Await ListDirectoryACLsAsync(WordPath, timeoutMs)
 
             ' An empty list means the folder was missing, timed out or unreadable. The helper has
@@ -181,7 +180,8 @@ Public Class UserAccessRights
     End Function
 
     ''' <summary>
-    ''' Returns the distinct masks on the folder. Any problem shows a box and returns an empty list.
+    ''' Returns the distinct masks that the folder's rules allow the current user. Any problem shows
+    ''' a box and returns an empty list.
     ''' </summary>
     Private Async Function ListDirectoryACLsAsync(
     directoryPath As String,
@@ -212,12 +212,20 @@ Public Class UserAccessRights
                 Dim directoryInfo As New DirectoryInfo(directoryPath)
                 Dim directoryAcl As DirectorySecurity = directoryInfo.GetAccessControl()
                 Dim accessRules As AuthorizationRuleCollection =
-                    directoryAcl.GetAccessRules(True, True, GetType(NTAccount))
+                    directoryAcl.GetAccessRules(True, True, GetType(SecurityIdentifier))
+                Dim currentUser = WindowsIdentity.GetCurrent()
+                Dim deniedRights As FileSystemRights = 0
 
+                ' Only the rules of the current user and their groups count, in the order of the
+                ' ACL: an Allow mask that shares a right with an earlier Deny rule is left out.
                 For Each accessRule As FileSystemAccessRule In accessRules
-                    ' A mask that appears in several rules is kept once.
-                    If Not lst.Contains(accessRule.FileSystemRights) Then
-                        lst.Add(accessRule.FileSystemRights)
+                    If currentUser.User.Equals(accessRule.IdentityReference) OrElse currentUser.Groups.Contains(accessRule.IdentityReference) Then
+                        If accessRule.AccessControlType = AccessControlType.Deny Then
+                            deniedRights = deniedRights Or accessRule.FileSystemRights
+                        ElseIf (accessRule.FileSystemRights And deniedRights) = 0 AndAlso Not lst.Contains(accessRule.FileSystemRights) Then
+                            ' A mask that appears in several rules is kept once.
+                            lst.Add(accessRule.FileSystemRights)
+                        End If
                     End If
                 Next
             Else
@@ -522,7 +530,7 @@ Public Class UserAccessRights
                     Return driveInfo.DriveType = DriveType.Network
                 End If
             Catch ex As ArgumentException
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
             End Try
         End If
 
@@ -545,7 +553,7 @@ Public Class UserAccessRights
             End If
 
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
         Return False
     End Function
@@ -905,10 +913,9 @@ Public Class UserAccessRights
                     CurKey = Microsoft.Win32.Registry.CurrentConfig
             End Select
             Try
-                ' CreateSubKey opens the key for writing and creates a missing key, so this check
-                ' also needs write access. The default True means a missing value still counts as
-                ' readable.
-                CurKey.CreateSubKey(RelativMainKey).GetValue(ValueID, True)
+                ' OpenSubKey opens the key for reading only; a missing key fails the check. The
+                ' default True means a missing value still counts as readable.
+                CurKey.OpenSubKey(RelativMainKey).GetValue(ValueID, True)
                 Return True
             Catch ex As Exception
                 MsgBox(ErrorMessage(Directory, "Read Key"), MsgBoxStyle.Information + MsgBoxStyle.SystemModal, "No permissions")
@@ -1237,9 +1244,9 @@ Public Class UserAccessRights
             Return pFileInfo.FullName
         End Get
         Set(value As String)
-            ' Re-reads the rules for the new path. Flags already set from the previous path are
-            ' not cleared first.
+            ' Clears the flags of the previous path and reads the rules for the new one.
             pFileInfo = New IO.FileInfo(value)
+            ResetRights()
             InitializeRights()
         End Set
     End Property

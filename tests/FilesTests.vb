@@ -59,12 +59,19 @@ Public Class FilesTests
         Assert.True(MyFiles.IsUTF8File(Folder, File))
         Assert.False(MyFiles.IsXMLFile(Folder, File))
         Assert.Equal({"[Meas]", "Mode=auto", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, MyFiles.Get_Setting_List_From_INI_UTF8File(Folder, File))
+        Using Writer As New IO.FileStream(File, IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Write)
+            Assert.False(MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Meas", "Port", "7"))
+        End Using
+        Assert.Equal({"[Meas]", "Mode=auto", "Host=cmm", "port=6", "[Robot]", "Active=True", ""}, MyFiles.Get_Setting_List_From_INI_UTF8File(Folder, File))
+        Dim Writing = Task.Run(Function() MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, Folder & "missing/Settings.ini", "Meas", "Port", "5"))
+        Assert.True(Writing.Wait(20000))
+        Assert.False(Writing.Result)
     End Sub
 
     <Fact>
     Public Sub ReadingAnIniSettingGivesTheValueABooleanOrTheDefault()
         Dim File As String = Folder & "Settings.ini"
-        IO.File.WriteAllText(File, "[Meas]" & vbCrLf & "Name=Abc" & vbCrLf & "Active= true" & vbCrLf, New UTF8Encoding(True))
+        IO.File.WriteAllText(File, "[Measurement]" & vbCrLf & "Name=Other" & vbCrLf & "[Meas]" & vbCrLf & "Name=Abc" & vbCrLf & "Active= true" & vbCrLf, New UTF8Encoding(True))
         Assert.Equal("Abc", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Meas", "name"))
         Assert.Equal("True", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "MEAS", "Active"))
         Assert.Equal("none", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Meas", "Port", "none"))
@@ -83,6 +90,10 @@ Public Class FilesTests
         Assert.Equal("<LastJob><Name>C</Name><Port>5</Port></LastJob>", Document.Root.Elements().Single().ToString(SaveOptions.DisableFormatting))
         Assert.Equal("C", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Last Job", "Name"))
         Assert.Equal("none", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "LastJob", "Host", "none"))
+        Using Writer As New IO.FileStream(File, IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Write)
+            Assert.False(MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "LastJob", "Port", "6", WriteXMLFormat:=True))
+        End Using
+        Assert.Equal("C", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "LastJob", "Name"))
         Using Shown As New Boxes
             Assert.True(MyFiles.Write_INI_Setting_Into_FormatedFile(Folder, File, "Machine", "Serial No", "CMM 1", WriteXMLFormat:=True))
             Assert.Equal("CMM 1", MyFiles.Read_INI_Setting_UTF8File(Folder, File, "Machine", "Serial No"))

@@ -50,6 +50,11 @@ Public Class UserAccessRightsTests
             Assert.False(Rights.WritePermissionsForRegistryExist("", "HKCU\Software\EngineTests"))
             Assert.Equal("No permissions|You don't have enough rights for the directory" & Environment.NewLine & "HKCU\Software\EngineTests" & Environment.NewLine & "Please contact your administrator." & Environment.NewLine & "You need <Write Key> permission.", Shown.Shown.Single())
         End Using
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\EngineTests\Missing", False)
+        Using Shown As New Boxes
+            Assert.False(Rights.ReadPermissionsForRegistryKeyExist("", "HKEY_CURRENT_USER\Software\EngineTests\Missing", "Test"))
+            Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\EngineTests\Missing"))
+        End Using
     End Sub
 
     <Fact>

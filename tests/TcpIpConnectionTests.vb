@@ -41,6 +41,12 @@ Public Class TcpIpConnectionTests
         Assert.True(WaitFor(Function() Client.IsSupervisorConnectedToServer()))
         Assert.True(Client.StopConnectingAsClient())
         Assert.True(WaitFor(Function() Not Client.IsSupervisorConnectedToServer()))
+        Using Other As New JobManagerProcess
+            Assert.True(Client.TCPIPDataExchaneConnected(Properties(Other.Port)))
+            Assert.Equal("ONLINE", Other.NextLine())
+            Assert.True(WaitFor(Function() Client.IsSupervisorConnectedToServer()))
+        End Using
+        Assert.True(WaitFor(Function() Not Client.IsSupervisorConnectedToServer()))
         Assert.False(New TCPIPConnection().TCPIPDataExchaneConnected(Properties(JobManagerProcess.FreePort())))
     End Sub
 
@@ -112,6 +118,14 @@ Public Class TcpIpConnectionTests
             Settings.SupervisorSettings.CurStatus.CMMHand.Value = True
             Dim AutoCell As New TCPIPConnection
             Assert.True(AutoCell.StartStatusQueryTimer(Settings, AutoCellSettings.Words))
+            Manager.Send("CMM Status Request;HAND<<:")
+            Assert.Equal("Received", Manager.NextLine())
+            Assert.Equal("CMM Status;HAND=True<<:", Manager.NextLine())
+            Using Shown As New Boxes
+                Using Busy As New IO.FileStream(Robot & "StatusRequest.ini", IO.FileMode.CreateNew, IO.FileAccess.ReadWrite, IO.FileShare.None)
+                    Assert.True(WaitFor(Function() Shown.Shown.Count = 1, 40))
+                End Using
+            End Using
             Manager.Send("CMM Status Request;HAND<<:")
             Assert.Equal("Received", Manager.NextLine())
             Assert.Equal("CMM Status;HAND=True<<:", Manager.NextLine())

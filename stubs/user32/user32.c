@@ -74,7 +74,7 @@ static int viewable(Window w, XWindowAttributes *attributes) {
     return open_display() && XGetWindowAttributes(display, w, attributes) && attributes->map_state == IsViewable;
 }
 
-long IsWindowVisible(long hWnd) {
+int IsWindowVisible(int hWnd) {
     XWindowAttributes attributes;
     return viewable((Window)hWnd, &attributes);
 }
