@@ -68,8 +68,7 @@ Public Class DGV
 
     Public Function IsDataGridViewCell(FolderAlleUserSettings As String, e As Object, ByRef DataGridView As DataGridView) As CellInformation
         Try
-            Dim hti As Object = New Object
-            Dim MousePostion As Object = New Object
+            Dim hti As Object
             ' e is late bound, so it must carry a Location with X and Y, as mouse event arguments
             ' do. HitTest gives RowIndex -1 over the column headers, ColumnIndex -1 over the row
             ' headers, and both -1 outside any cell.

@@ -256,8 +256,6 @@ Public Class Files
             ' Field for the list with the oldfile data and new data 
             FileData.NewFileStringList = New List(Of String)
 
-            Dim OldFileStringList As List(Of String) = New List(Of String)
-
             For FileStringCounter As Integer = 0 To FileStringList.Count - 1
 
                 ' A line starting with "[" and holding "]" counts as a header and ends the current
@@ -378,7 +376,6 @@ Public Class Files
             Dim XMLDocument As New XmlDocument
             With XMLDocument
                 .Load(File)
-                Dim Search As Boolean = False
 
                 ' Item returns the first child element with that name, or Nothing. A missing section
                 ' becomes the last child of the root, and the key is added to it below.
@@ -453,7 +450,6 @@ Public Class Files
                             ' A new file gets only the two lines "[Section]" and "Key=Value".
                             OldFileStringList.Add("[" & Section & "]")
                             OldFileStringList.Add(Key & "=" & Value)
-                            NewFileData.NewFileStringList = New List(Of String)
                             NewFileData.NewFileStringList = OldFileStringList
                             ' Falls nötig das Encoding ändern
                             Dim MyEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(CodeNumber)
@@ -507,7 +503,6 @@ Public Class Files
                             Next
 
                             ' Nach dem Den SectionEintrag suchen und einsetzen
-                            NewFileData = New NewFileData
                             NewFileData = EintragGefundenUndErsetzt(FolderAlleUserSettings, FileStringList, Section, Key, Value)
 
 
@@ -547,15 +542,13 @@ Public Class Files
                                     OldFileStringList.Add(Key & "=" & Value)
                             End Select
 
-                            NewFileData.NewFileStringList = New List(Of String)
                             NewFileData.NewFileStringList = OldFileStringList
 
                             ' Die Datei kill
                             If IO.File.Exists(File) Then
 
-                                Dim FileClosed As Boolean
                                 ' The Data file will be close, if it's open
-                                FileClosed = TryToCloseFile(File)
+                                TryToCloseFile(File)
 
                                 ' A failed delete is ignored here: the writer below replaces the
                                 ' old content.
@@ -609,7 +602,6 @@ Public Class Files
                     ' gives <LastJob>.
                     Section = Section.Replace(" ", "")
                     Key = Key.Replace(" ", "")
-                    Dim NewFile As String = String.Empty
                     Dim XMLFileExists As Boolean = False
 
                     If IO.File.Exists(File) Then
@@ -621,10 +613,6 @@ Public Class Files
 
                             ' A file that cannot be read at the moment is left as it is.
                             If IsNothing(ReadUTF8File(FolderAlleUserSettings, File)) Then Return False
-
-                            Dim NewFilePath As String = IO.Path.GetDirectoryName(File)
-
-                            If Right(NewFilePath, 1) <> "\" Then NewFilePath &= "\"
 
                             Dim XMLWriter As New XmlTextWriter(File, System.Text.Encoding.UTF8)
 
@@ -729,7 +717,6 @@ Public Class Files
         ' True only for a file that loads as XML and whose root element is exactly
         ' "ApplicationSettings", compared case-sensitively. Any other XML counts as INI here.
         Try
-            Dim MyUTF8 As String = Nothing
             If IO.File.Exists(File) Then
 
                 Dim xmlInfo As New XmlDocument
@@ -856,12 +843,8 @@ Public Class Files
                         End With
 
                         oADOStream = Nothing
-                        myString = Nothing
 
-                        Dim Section_ As String = Nothing
                         Dim SectionFound As Boolean = False
-
-                        Dim IniStringList As New List(Of String)
 
                         For LineString As Integer = 0 To Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary).Length - 1
 
@@ -872,7 +855,6 @@ Public Class Files
 
                                 Case True
 
-                                    Section_ = myString
                                     SectionFound = False
 
                                     ' The whole name in brackets must match, ignoring case, so
@@ -1017,7 +999,6 @@ Public Class Files
 
             Dim oADOStream As ADODB.Stream = New ADODB.Stream
             Dim MyUTF8 As String
-            Dim myString As String
 
             With oADOStream
                 .Charset = "UTF-8"
@@ -1028,10 +1009,6 @@ Public Class Files
             End With
 
             oADOStream = Nothing
-            myString = Nothing
-
-            Dim Section_ As String = Nothing
-            Dim SectionFound As Boolean = False
 
             Dim IniStringList As New List(Of String)
 

@@ -18,7 +18,6 @@ Public Class Mat
 			'Maschinenkoordinatensystem
 
 			Dim PV As Vector = New Vector()
-			Dim Abstand As Double = 0
 
 			' The plane names are case-insensitive and either axis order works. Any other string
 			' returns (0, 0, 0) without an error.

@@ -81,7 +81,6 @@ Public Class TCPIPConnection
 
 
     Public Sub IniWrite(ByRef Section As String, ByRef Key As String, ByRef Value As String, WriteOldIniFile As Boolean, Optional ByRef IniFile As String = "", Optional WriteXMLFormat As Boolean = False)
-        Dim blnCorrAbs As Boolean = True
         Try
             'Daten erst in UTF-8 Datei und in alte Datei schreiben
             Dim MyFile As New Files
@@ -92,7 +91,7 @@ Public Class TCPIPConnection
                         'Daten in UTF-8 Datei schreiben
                         MyFile.Write_INI_Setting_Into_FormatedFile(ConnectionSettingsFromSupervisor.FolderAlleUserSettings, _
                                                                    IniFile, Section, Key, Value, 65001, WriteXMLFormat)
-                    Case blnCorrAbs
+                    Case True
                         'Daten in alte Datei schreiben
                         Dim iErrors As Long
                         iErrors = WritePrivateProfileStringA(Section, Key, Value, IniFile)
@@ -129,10 +128,8 @@ Public Class TCPIPConnection
         Return Nothing
     End Function
     Public Function IniPath() As String
-        Static l As String
         Try
-            l = ConnectionSettingsFromSupervisor.FolderAlleUserSettings & My.Application.Info.AssemblyName & ".ini"
-            Return l
+            Return ConnectionSettingsFromSupervisor.FolderAlleUserSettings & My.Application.Info.AssemblyName & ".ini"
         Catch ex As Exception
             System.Diagnostics.Debugger.Break()
         End Try
@@ -185,7 +182,7 @@ Public Class TCPIPConnection
                         streamw.WriteLine(stext)
                         System.Threading.Thread.Sleep(1000)
                         streamw.Flush()
-                        Dim MakeDebug As Boolean = DebugFileInformationsAreReady("From Automation Interface <client> >> ", stext)
+                        DebugFileInformationsAreReady("From Automation Interface <client> >> ", stext)
                     End If
                 Catch ex As Exception
                     ' Verbindung zu Server nicht mehr möglich
@@ -205,7 +202,7 @@ Public Class TCPIPConnection
                     clientForCommunication.Close()
                     Return ""
                 End If
-                Dim MakeDebug As Boolean = DebugFileInformationsAreReady("From Job Manager <server> << ", x)
+                DebugFileInformationsAreReady("From Job Manager <server> << ", x)
                 Return x
             Catch ex As Exception
                 Return ""
@@ -311,7 +308,7 @@ Public Class TCPIPConnection
                 '1. Timer stoppen
                 MyStatusRequestTimer.Stop()
                 '2. wait until file can be read
-                Dim FileIsRead As Boolean = ReadAndSendCurrentInformation(ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.StatusAnswer, "CMM Status" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
+                ReadAndSendCurrentInformation(ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.StatusAnswer, "CMM Status" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
             End If
         Catch ex As Exception
             System.Diagnostics.Debugger.Break()
@@ -324,7 +321,7 @@ Public Class TCPIPConnection
                 '1. Timer stoppen
                 MyActionTimer.Stop()
                 '2. wait until file can be read
-                Dim FileIsRead As Boolean = ReadAndSendCurrentInformation(ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.StatusAnswer, "CMM Status" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
+                ReadAndSendCurrentInformation(ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.StatusAnswer, "CMM Status" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
             End If
         Catch ex As Exception
             System.Diagnostics.Debugger.Break()
@@ -336,7 +333,6 @@ Public Class TCPIPConnection
             Settings = GetPresetAndMeasureAndSupervisorData()
 
             ConnectionSettingsFromSupervisor = ConnectionSettings
-            Dim TimerStarted As Boolean
             With ConnectionSettingsFromSupervisor.Files
                 If File.Exists(Settings.Supervisor.Paths.Robot & .CMMAction) Then Kill(Settings.Supervisor.Paths.Robot & .CMMAction)
                 If File.Exists(Settings.Supervisor.Paths.Robot & .CMMError) Then Kill(Settings.Supervisor.Paths.Robot & .CMMError)
@@ -346,7 +342,7 @@ Public Class TCPIPConnection
                 If File.Exists(Settings.Supervisor.Paths.Robot & .StatusRequest) Then Kill(Settings.Supervisor.Paths.Robot & .StatusRequest)
             End With
 
-            TimerStarted = StartErrorTimer()
+            StartErrorTimer()
             Return ConnectToServerForTCPIPDataExchange(ConnectionSettings)
         Catch ex As Exception
             System.Diagnostics.Debugger.Break()
@@ -371,7 +367,7 @@ Public Class TCPIPConnection
             If File.Exists(ErrorFile) Then
                 If ErrorMessageFileExixts = False Then
                     ErrorMessageFileExixts = True
-                    Dim FileIsRead As Boolean = ReadAndSendCurrentInformation(ErrorFile, "CMM Error" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
+                    ReadAndSendCurrentInformation(ErrorFile, "CMM Error" & ConnectionSettingsFromSupervisor.CommandTypeSeparator)
                 End If
 
             Else
@@ -386,8 +382,7 @@ Public Class TCPIPConnection
         Try
             If WaitUntilFileNotInUse(MessageFileFullName) Then
                 Thread.Sleep(100)
-                Dim SendString As String = MessageTypeString
-                Dim MeldungString As String = SendString
+                Dim MeldungString As String = MessageTypeString
                 'Zeilenweise Einlesen der Datei: Expertenmodus
                 Dim intFreeFileNumber As Integer = FreeFile()
                 Dim AllLines As New Generic.List(Of String)
@@ -463,7 +458,7 @@ Public Class TCPIPConnection
                     If IsComplitlyString(befehl) = True Then
                         CheckStringIsNotComplitlyTimer.Stop()
                         TempBefehl = ""
-                        Dim Run = RunSenderOption(befehl)
+                        RunSenderOption(befehl)
                     Else
                         TempBefehl &= befehl
                         Select Case IsComplitlyString(TempBefehl)
@@ -474,7 +469,7 @@ Public Class TCPIPConnection
                                 End If
                             Case True
                                 CheckStringIsNotComplitlyTimer.Stop()
-                                Dim Run = RunSenderOption(TempBefehl)
+                                RunSenderOption(TempBefehl)
                                 TempBefehl = ""
                         End Select
                     End If
@@ -565,8 +560,6 @@ Public Class TCPIPConnection
     Private Function GetPresetAndMeasureAndSupervisorData() As APPs_
         Try
             Dim output As APPs_ = Nothing
-            output.Supervisor = Nothing
-            output.PresetAndMeasure = Nothing
             output.Supervisor.InstallationFolder = SetBackSlashOnEndOfPath(GetSetting("Supervisor DE", "Startup", "Path", ""))
             '2. Applicationname/Versionnumber of the Assembly
             output.Supervisor.APPName = "Welnovia_CMM_Supervisor"
@@ -862,8 +855,7 @@ Public Class TCPIPConnection
                                             End Select
                                         Case 1 'XML Commands are used for Communication
                                             For a As Integer = 0 To T.Count - 1
-                                                Dim h As String = Split(T(a), "=")(0).ToLower
-                                                Select Case h
+                                                Select Case Split(T(a), "=")(0).ToLower
                                                     Case "measuring program"
                                                         If Split(T(a), "=")(1) <> String.Empty Then
                                                             Dim SettingFile As String = System.IO.Path.GetDirectoryName(Split(T(a), "=")(1))
@@ -987,7 +979,7 @@ Public Class TCPIPConnection
                                                                          chuckIDString,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                Dim info As Boolean = DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
+                                                                DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
                                                             Else
                                                                 chuckIDString = Split(T(a), "=")(1)
                                                                 IniWrite("Runsettings",
@@ -995,7 +987,7 @@ Public Class TCPIPConnection
                                                                          chuckIDString,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                Dim info As Boolean = DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
+                                                                DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
                                                             End If
                                                         End If
                                                     Case Else
@@ -1182,8 +1174,7 @@ Public Class TCPIPConnection
     Private WithEvents TCPIPStartTimer As Timers.Timer
     Private Sub TCPIPStartTimer_Tick(sender As Object, e As EventArgs) Handles TCPIPStartTimer.Elapsed
         Try
-            Dim pepp As Boolean = IsNothing(clientForCommunication)
-            Select Case pepp
+            Select Case IsNothing(clientForCommunication)
                 Case False ' If server is running true, otherwise, try to start application again
                     Try
                         IsPossibleToConnect = clientForCommunication.Connected
@@ -1240,7 +1231,6 @@ Public Class TCPIPConnection
                     End If
 
 
-                    Dim DataSendFromDLL As Boolean = False
                     StatusPatameter = Nothing
                     StatusPatameter.Type = ReadBackValue
                     Select Case ApplicationSettings.SupervisorSettings.AutomaticCell.Activated
@@ -1253,7 +1243,7 @@ Public Class TCPIPConnection
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.CMMHand.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
 
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                 Case "AUTO"
@@ -1262,7 +1252,7 @@ Public Class TCPIPConnection
                                             .Type = ReadBackValue
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.CMMAuto.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                 Case "MOTORS ON"
@@ -1271,7 +1261,7 @@ Public Class TCPIPConnection
                                             .Type = ReadBackValue
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.CMMMotorsOn.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                 Case "IS ON HOME POSITION"
@@ -1280,7 +1270,7 @@ Public Class TCPIPConnection
                                             .Type = ReadBackValue
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.IsonHomePosition.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                 Case "IS PART PROGRAM OPEN"
@@ -1295,7 +1285,7 @@ Public Class TCPIPConnection
                                                     .DescriptionString = True
                                             End Select
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                 Case "IS CMM READY"
@@ -1305,7 +1295,7 @@ Public Class TCPIPConnection
                                             .Type = "Are probes ready"
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.Probes.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                                     If ApplicationSettings.SupervisorSettings.Monitoring.CHUCKs.Monitor Then
@@ -1314,7 +1304,7 @@ Public Class TCPIPConnection
                                             .Type = "Are chucks ready"
                                             .DescriptionString = ApplicationSettings.SupervisorSettings.CurStatus.Chucks.Value
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
 
@@ -1328,7 +1318,7 @@ Public Class TCPIPConnection
                                                 .DescriptionString = False
                                         End Select
                                         IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                        DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                        DebugFileInformationsAreReady(.Type, .DescriptionString)
                                     End With
                                 Case "CMM ERROR STATE"
                                     If MyCurFileName(5) <> String.Empty Then
@@ -1337,7 +1327,7 @@ Public Class TCPIPConnection
                                             .Type = ReadBackValue
                                             .DescriptionString = File.Exists(ApplicationSettings.FolderAlleUserSettings & "RunningFiles\Robot\" & MyCurFileName(4))
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                             End Select
@@ -1352,14 +1342,14 @@ Public Class TCPIPConnection
                                          True,
                                          ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
 
-                                    DataSendFromDLL = DebugFileInformationsAreReady(StatusPatameter.Type, StatusPatameter.DescriptionString)
+                                    DebugFileInformationsAreReady(StatusPatameter.Type, StatusPatameter.DescriptionString)
                                 Case "CMM ERROR STATE"
                                     If MyCurFileName(5) <> String.Empty Then
                                         With StatusPatameter
                                             .Type = ReadBackValue
                                             .DescriptionString = File.Exists(ApplicationSettings.SupervisorSettings.SchemaViaExchangeFiles.Robot & MyCurFileName(4))
                                             IniWrite("Status type", .Type, .DescriptionString, True, ApplicationSettings.FolderAlleUserSettings & MyCurFileName(5), False)
-                                            DataSendFromDLL = DebugFileInformationsAreReady(.Type, .DescriptionString)
+                                            DebugFileInformationsAreReady(.Type, .DescriptionString)
                                         End With
                                     End If
                             End Select

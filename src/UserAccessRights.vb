@@ -561,7 +561,6 @@ Public Class UserAccessRights
     Private Function NextExistingFolderOrSubFolder(ByVal FullPath As String, ByVal SearchInsideOfSubLevelsOnly As Boolean) As String
         Try
             Dim Components As Array = Split(FullPath, "\")
-            Dim AddString As String = String.Empty
             ' With SearchInsideOfSubLevelsOnly False an existing FullPath is returned as is.
             ' Otherwise the path itself is skipped and only shortened forms are tested.
             If Not SearchInsideOfSubLevelsOnly Then
@@ -615,17 +614,16 @@ Public Class UserAccessRights
         Try
             Dim FileFolderobject As System.IO.DirectoryInfo
             FileFolderobject = New IO.DirectoryInfo(AllFileFolderPropperties.PassedFullPathOrFile)
-            Dim Attri As Boolean = True
             ' Tests the text of the attributes, e.g. "ReadOnly, Directory". An existing file is
             ' recognised by its existence as a file.
-            If Attri = FileFolderobject.Attributes.ToString.Contains(IO.FileAttributes.Directory.ToString) Then
+            If FileFolderobject.Attributes.ToString.Contains(IO.FileAttributes.Directory.ToString) Then
                 AllFileFolderPropperties.StringType = "Path"
                 If Right(AllFileFolderPropperties.PassedFullPathOrFile, 1) <> "\" Then
                     AllFileFolderPropperties.PassedFullPathOrFile += "\"
                 End If
                 AllFileFolderPropperties.FullDirectoryOrFilePath = AllFileFolderPropperties.PassedFullPathOrFile
                 AllFileFolderPropperties.FileOrPathExists = True
-            ElseIf Attri = IO.File.Exists(AllFileFolderPropperties.PassedFullPathOrFile) Then
+            ElseIf IO.File.Exists(AllFileFolderPropperties.PassedFullPathOrFile) Then
                 AllFileFolderPropperties.StringType = "File"
                 AllFileFolderPropperties.FileOrPathExists = True
                 ' For example, "C:\a\b.txt" gives "C:\a\".
@@ -633,7 +631,7 @@ Public Class UserAccessRights
                 If Right(AllFileFolderPropperties.FullDirectoryOrFilePath, 1) <> "\" Then
                     AllFileFolderPropperties.FullDirectoryOrFilePath += "\"
                 End If
-            ElseIf Attri = FileFolderobject.Attributes.ToString.Contains(-1) Then
+            ElseIf FileFolderobject.Attributes.ToString.Contains(-1) Then
                 Dim Extension As String = System.IO.Path.GetExtension(AllFileFolderPropperties.PassedFullPathOrFile)
                 If Extension = String.Empty Then
                     AllFileFolderPropperties.StringType = "Path"
@@ -667,7 +665,6 @@ Public Class UserAccessRights
     ''' A file is judged by its parent folder.
     ''' </summary>
     Private Function DeleteForder(ByRef MyStringInformations As UserAccessRights.FileInformations, ByRef ShowMessageBoxInformation As Boolean, ByRef Success As Boolean) As Boolean
-        Dim Attri As Boolean = True
         Try
             Dim AboveParentDir As String = String.Empty
             Select Case MyStringInformations.StringType
@@ -685,7 +682,7 @@ Public Class UserAccessRights
                 Case False
                     Success = False
                     ShowMessageBoxInformation = False
-                Case Attri
+                Case True
                     ' A new instance reads that folder's rules for the current user, and any one
                     ' of the three rights is enough.
                     Dim PermissionInstanz As New UserAccessRights(AboveParentDir)
@@ -709,13 +706,12 @@ Public Class UserAccessRights
     End Function
 
     Private Function DeleteFile(ByRef MyStringInformations As UserAccessRights.FileInformations, ByRef ShowMessageBoxInformation As Boolean, ByRef Success As Boolean) As Boolean
-        Dim Attri As Boolean = True
         Try
             Select Case MyStringInformations.FileOrPathExists
                 Case False
                     ShowMessageBoxInformation = False
                     Success = False
-                Case Attri
+                Case True
                     Try
                         Using fs As New FileStream(MyStringInformations.PassedFullPathOrFile & "^^", FileMode.CreateNew, FileAccess.Write)
                             fs.WriteByte(CByte(255))

@@ -258,7 +258,7 @@ Module mdlFunktionen
             ' Every log call first shows the shortened text in a system-modal error box, so the
             ' caller is blocked until the user closes it. The shortened text is only shown there;
             ' the file below still gets the full MessageString.
-            Dim DeleteOldCharsResult As Boolean = RemovePathFromString(MessageString)
+            RemovePathFromString(MessageString)
 
             ' FreeFile gives the next unused VB file number, which avoids clashing with other open
             ' VB file handles.
@@ -282,7 +282,6 @@ Module mdlFunktionen
     Public Function PathFolderAlleUserEinstellungen(ByVal StartUpApplicationName As String, Optional ByVal FolderAlleUserSettings As String = "", Optional ByVal InformationForApplicationName As String = Nothing) As String
         Dim PathFolderExist As Boolean = True
         Dim EntryValueString As String = Nothing
-        Dim FileCheckAbfrage As Boolean = True
         Try
             Select Case StartUpApplicationName
                 Case "Inspection Planner"
@@ -311,13 +310,13 @@ Module mdlFunktionen
                         FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
                     End If
                     PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\")
-                    If PathFolderExist = FileCheckAbfrage Then
+                    If PathFolderExist Then
                         Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
                     Else
                         PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS-Operator Interface\")
-                        If PathFolderExist = FileCheckAbfrage Then
+                        If PathFolderExist Then
                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS-Operator Interface\"
-                        ElseIf PathFolderExist <> FileCheckAbfrage Then
+                        ElseIf Not PathFolderExist Then
                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
                         End If
                     End If
@@ -341,13 +340,13 @@ Module mdlFunktionen
                                         FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
                                     End If
                                     PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\")
-                                    If PathFolderExist = FileCheckAbfrage Then
+                                    If PathFolderExist Then
                                         Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
                                     Else
                                         PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\")
-                                        If PathFolderExist = FileCheckAbfrage Then
+                                        If PathFolderExist Then
                                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\"
-                                        ElseIf PathFolderExist <> FileCheckAbfrage Then
+                                        ElseIf Not PathFolderExist Then
                                             ' This fallback is the general Hexagon folder, not a
                                             ' Supervisor subfolder like the other branches.
                                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\"
@@ -364,13 +363,13 @@ Module mdlFunktionen
                                 FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
                             End If
                             PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\")
-                            If PathFolderExist = FileCheckAbfrage Then
+                            If PathFolderExist Then
                                 Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
                             Else
                                 PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\")
-                                If PathFolderExist = FileCheckAbfrage Then
+                                If PathFolderExist Then
                                     Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\"
-                                ElseIf PathFolderExist <> FileCheckAbfrage Then
+                                ElseIf Not PathFolderExist Then
                                     Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
                                 End If
                             End If
@@ -385,13 +384,13 @@ Module mdlFunktionen
                         FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
                     End If
                     PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\")
-                    If PathFolderExist = FileCheckAbfrage Then
+                    If PathFolderExist Then
                         Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
                     Else
                         PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure\")
-                        If PathFolderExist = FileCheckAbfrage Then
+                        If PathFolderExist Then
                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure\"
-                        ElseIf PathFolderExist <> FileCheckAbfrage Then
+                        ElseIf Not PathFolderExist Then
                             Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
                         End If
                     End If

@@ -21,7 +21,6 @@ Module mdlWindows
     ''' </summary>
     Public Function CurScreenForUsedForm(FolderAlleUserSettings As String, Left As Integer, Top As Integer)
         Try
-            Dim CurScreenSize As New List(Of Windows.WorkingAreas)
             For n = 0 To Screen.AllScreens.Count - 1
                 Dim LeftDisplay As Integer = Screen.AllScreens(n).WorkingArea.Left
                 Dim RightDisplay As Integer = LeftDisplay + Screen.AllScreens(n).WorkingArea.Width
@@ -135,10 +134,7 @@ Module mdlWindows
                 ' 1040 area gives 20 by 105, which is 2100 samples.
                 For I As Integer = WindowsCoordinates.X.Start To WindowsCoordinates.X.Ende Step 200
                     For K As Integer = WindowsCoordinates.Y.Start To WindowsCoordinates.Y.Ende Step 10
-                        Dim TheStartForm As System.Drawing.Point
-                        TheStartForm.X = I
-                        TheStartForm.Y = K
-                        Dim hwDC As IntPtr = WindowFromPoint(TheStartForm.X, TheStartForm.Y)
+                        Dim hwDC As IntPtr = WindowFromPoint(I, K)
                         Select Case WindowsVisibleOnly
                             Case True
                                 If IsWindowVisible(CLng(hwDC)) <> 0 Then
