@@ -351,15 +351,15 @@ Public Class TCPIPConnection
     End Function
     Private Sub MyErrorTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles MyErrorTimer.Elapsed
         Try
-            Dim ppssSupervisor() As Process = Process.GetProcessesByName(Settings.Supervisor.APPName)
-            Dim ppssPreSetAndMeasure() As Process = Process.GetProcessesByName(Settings.PresetAndMeasure.APPName)
+            Dim SupervisorProcesses() As Process = Process.GetProcessesByName(Settings.Supervisor.APPName)
+            Dim PresetAndMeasureProcesses() As Process = Process.GetProcessesByName(Settings.PresetAndMeasure.APPName)
             Dim ErrorFile As String = String.Empty
             Select Case True
-                Case ppssSupervisor.Count > 0 AndAlso ppssPreSetAndMeasure.Count > 0
+                Case SupervisorProcesses.Count > 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         ErrorFile = ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\PCDMIS\" & ConnectionSettingsFromSupervisor.Files.CMMError
                     End If
-                Case ppssSupervisor.Count = 0 AndAlso ppssPreSetAndMeasure.Count > 0
+                Case SupervisorProcesses.Count = 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         ErrorFile = ConnectionSettingsFromSupervisor.FolderAlleUserSettings & "RunningFiles\Robot\" & ConnectionSettingsFromSupervisor.Files.CMMError
                     End If
@@ -590,15 +590,15 @@ Public Class TCPIPConnection
                 output.PresetAndMeasure.Paths.PCDMIS = SetBackSlashOnEndOfPath(GetXMLKeyValue("ApplicationSettings/SupervisorSettings/SchemaViaExchangeFiles.PathOutput", output.PresetAndMeasure.AllUserSettingsFolder & output.PresetAndMeasure.APPName & ".ini", output.PresetAndMeasure.AllUserSettingsFolder & "OutputFolderForPCDMISOnly\"))
 
             End If
-            Dim ppss() As Process = Process.GetProcessesByName(output.Supervisor.APPName)
-            Dim ppss1() As Process = Process.GetProcessesByName(output.PresetAndMeasure.APPName)
+            Dim SupervisorProcesses() As Process = Process.GetProcessesByName(output.Supervisor.APPName)
+            Dim PresetAndMeasureProcesses() As Process = Process.GetProcessesByName(output.PresetAndMeasure.APPName)
             Select Case True
-                Case ppss.Count > 0 AndAlso ppss1.Count > 0
+                Case SupervisorProcesses.Count > 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(output.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         output.PresetAndMeasure.Paths.Robot = output.Supervisor.Paths.Robot
                         output.PresetAndMeasure.Paths.PCDMIS = output.Supervisor.Paths.PCDMIS
                     End If
-                Case ppss.Count = 0 AndAlso ppss1.Count > 0
+                Case SupervisorProcesses.Count = 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(output.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         output.Supervisor.sVersion = Nothing
                         output.Supervisor.sDate = Nothing
@@ -624,14 +624,14 @@ Public Class TCPIPConnection
             '3. Test if Supervisor or the PCDMIS_Preset&Measure application is running
 
             Dim AboveVersion5Running As Boolean = False
-            Dim ppss() As Process = Process.GetProcessesByName(Settings.Supervisor.APPName)
-            Dim ppss1() As Process = Process.GetProcessesByName(Settings.PresetAndMeasure.APPName)
+            Dim SupervisorProcesses() As Process = Process.GetProcessesByName(Settings.Supervisor.APPName)
+            Dim PresetAndMeasureProcesses() As Process = Process.GetProcessesByName(Settings.PresetAndMeasure.APPName)
             Select Case True
-                Case ppss.Count > 0 AndAlso ppss1.Count > 0
+                Case SupervisorProcesses.Count > 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) <= 4 Then
                         AboveVersion5Running = GetSetting("Supervisor DE", "AUTOCell", "Activ_SUPERVISOR", CStr(False))
                     End If
-                Case ppss.Count = 0 AndAlso ppss1.Count > 0
+                Case SupervisorProcesses.Count = 0 AndAlso PresetAndMeasureProcesses.Count > 0
                     If Val(Split(Settings.PresetAndMeasure.sVersion, ".")(0)) >= 5 Then
                         AboveVersion5Running = True 'PreseAndMeasure works always with the Robot based COmmunication
                     End If
@@ -861,130 +861,130 @@ Public Class TCPIPConnection
                                                             Dim SettingFile As String = System.IO.Path.GetDirectoryName(Split(T(a), "=")(1))
                                                             If Microsoft.VisualBasic.Right(SettingFile, 1) <> "\" Then SettingFile = SettingFile & "\"
                                                             SettingFile = SettingFile & System.IO.Path.GetFileNameWithoutExtension(Split(T(a), "=")(1)) & ConnectionSettingsFromSupervisor.StartSettingFileExtention
-                                                            Dim chuckIDString As String = String.Empty
+                                                            Dim SettingValue As String = String.Empty
                                                             If File.Exists(SettingFile) Then
                                                                 IniWrite("Runsettings",
                                                                          "Measuringprogram",
                                                                          Split(T(a), "=")(1),
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Protocol_file_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Protocol_file_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Protocolfilename",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Offset_file_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Offset_file_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Offsetfilename",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Pallet_position", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Pallet_position", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Palletposition",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Pallet_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Pallet_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Palletname",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                PalletenName = chuckIDString
-                                                                chuckIDString = IniRead("Settings", "Pallet_id", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                PalletenName = SettingValue
+                                                                SettingValue = IniRead("Settings", "Pallet_id", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Palletid",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Previous_machine_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Previous_machine_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Previousmachinename",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Article_no", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Article_no", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Articleno",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Article_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Article_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Articlename",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Piece_id", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Piece_id", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Pieceid",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Postprocessor_id", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Postprocessor_id", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Postprocessorid",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Part_type", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Part_type", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Parttype",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Aux_Data_File", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Aux_Data_File", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "AuxDataFile",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Type", SettingFile, CStr(3)) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Type", SettingFile, CStr(3)) : IniWrite("Runsettings",
                                                                          "Type",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Mode", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Mode", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Mode",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Additional_parameters", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Additional_parameters", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Additionalparameters",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Projekt_Name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Projekt_Name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "ProjektName",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Order_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Order_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Ordername",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Preset_Parameter", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Preset_Parameter", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "PresetParameter",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "User", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "User", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "User",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Company_name", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Company_name", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Companyname",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Measured_mode", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Measured_mode", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "MeasuredMode",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                chuckIDString = IniRead("Settings", "Processing_machine", SettingFile, String.Empty) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Processing_machine", SettingFile, String.Empty) : IniWrite("Runsettings",
                                                                          "Processingmachine",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
                                                                 DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
                                                             Else
-                                                                chuckIDString = Split(T(a), "=")(1)
+                                                                SettingValue = Split(T(a), "=")(1)
                                                                 IniWrite("Runsettings",
                                                                          "Measuringprogram",
-                                                                         chuckIDString,
+                                                                         SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
                                                                 DebugFileInformationsAreReady("Setting file exists <", SettingFile & ">=" & File.Exists(SettingFile))
@@ -1418,12 +1418,12 @@ Public Class TCPIPConnection
         Try
             SyncLock Me
                 If StatusPatameters Is Nothing = False Then
-                    For Each DLLFile As StatusQueryParameter In StatusPatameters
-                        Select Case DLLFile.Type.ToUpper
+                    For Each QueryParameter As StatusQueryParameter In StatusPatameters
+                        Select Case QueryParameter.Type.ToUpper
                             Case "HAND", "AUTO", "MOTORS ON", "IS ON HOME POSITION", "IS PART PROGRAM OPEN", "CMM ERROR STATE", "IS CMM READY", "ARE CHUCKS READY", "ARE PROBES READY"
-                                PrintCommDebugFile(DLLFile.Type & "=" & DLLFile.DescriptionString)
+                                PrintCommDebugFile(QueryParameter.Type & "=" & QueryParameter.DescriptionString)
                             Case Else
-                                PrintCommDebugFile(DLLFile.Type & DLLFile.DescriptionString)
+                                PrintCommDebugFile(QueryParameter.Type & QueryParameter.DescriptionString)
                         End Select
                     Next
 

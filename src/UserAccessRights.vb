@@ -113,19 +113,19 @@ Public Class UserAccessRights
                 Return False
             End If
 
-            Dim WordPath As String = fileOrPath
+            Dim folderPath As String = fileOrPath
             ' A file path, or a folder path ending with DirectorySeparatorChar, is replaced by its
             ' parent; "C:\a\b\" becomes "C:\a\b". A trailing AltDirectorySeparatorChar is not
             ' handled here.
-            If IO.Path.HasExtension(WordPath) OrElse WordPath.EndsWith(IO.Path.DirectorySeparatorChar) Then
-                WordPath = Await Task.Run(Function() IO.Path.GetDirectoryName(fileOrPath))
+            If IO.Path.HasExtension(folderPath) OrElse folderPath.EndsWith(IO.Path.DirectorySeparatorChar) Then
+                folderPath = Await Task.Run(Function() IO.Path.GetDirectoryName(fileOrPath))
             End If
 
-            Dim takeDir As Boolean = False
+            Dim hasPermission As Boolean = False
 
             ' The list holds the distinct rights masks that the folder's rules allow the current
             ' user. Contains below matches whole mask values, not single flags.
-            Dim lst As List(Of FileSystemRights) = Await ListDirectoryACLsAsync(WordPath, timeoutMs)
+            Dim lst As List(Of FileSystemRights) = Await ListDirectoryACLsAsync(folderPath, timeoutMs)
 
             ' An empty list means the folder was missing, timed out or unreadable. The helper has
             ' already shown its own box before the "No permissions" box below.
@@ -134,16 +134,16 @@ Public Class UserAccessRights
 
                 Dim comp = StringComparison.InvariantCultureIgnoreCase
                 ' Types compare case-insensitively. "Delete" is accepted here although it is no
-                ' Permission member; unknown types leave takeDir False.
+                ' Permission member; unknown types leave hasPermission False.
                 If permissionType.Equals(NameOf(Permission.MkDir), comp) Then
-                    takeDir = lst.Contains(FileSystemRights.AppendData)
+                    hasPermission = lst.Contains(FileSystemRights.AppendData)
                 ElseIf permissionType.Equals(NameOf(Permission.FolderDelete), comp) Then
-                    takeDir = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles)
+                    hasPermission = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles)
                 ElseIf permissionType.Equals("Delete", comp) Then
                     'FullControl is tested before
-                    takeDir = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles)
+                    hasPermission = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles)
                 ElseIf permissionType.Equals(NameOf(Permission.FileRead), comp) Then
-                    takeDir =
+                    hasPermission =
                         lst.Contains(FileSystemRights.ReadAndExecute) Or
                         lst.Contains(FileSystemRights.ReadData) Or
                         lst.Contains(FileSystemRights.AppendData)
@@ -152,21 +152,21 @@ Public Class UserAccessRights
                     If lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles) Or
                         lst.Contains(FileSystemRights.Delete) Then
 
-                        takeDir =
+                        hasPermission =
                             lst.Contains(FileSystemRights.AppendData) Or
                             lst.Contains(FileSystemRights.WriteData) Or
                             lst.Contains(FileSystemRights.AppendData)
                     End If
                 ElseIf permissionType.Equals(NameOf(Permission.FileWrite), comp) Then
-                    takeDir =
+                    hasPermission =
                         lst.Contains(FileSystemRights.WriteData) Or
                         lst.Contains(FileSystemRights.WriteData) Or
                         lst.Contains(FileSystemRights.Write)
                 ElseIf permissionType.Equals(NameOf(Permission.FileDelete), comp) Then
-                    takeDir = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles) Or lst.Contains(FileSystemRights.Delete)
+                    hasPermission = lst.Contains(FileSystemRights.DeleteSubdirectoriesAndFiles) Or lst.Contains(FileSystemRights.Delete)
                 End If
 
-                If takeDir Then
+                If hasPermission Then
                     Return True
                 End If
             End If

@@ -79,41 +79,41 @@ Module mdlWindows
             If SerchWindowsByScreenCoordinates = False Then
                 ' Alle Fensterhandles durchgehen und
                 ' Visibletext zuweisen
-                Dim hwDC As Integer
+                Dim hWnd As Integer
                 ' The desktop window is tested on its own because the walk below starts from
                 ' MeWindow's own Z-order level.
-                hwDC = CInt(GetDesktopWindow)
+                hWnd = CInt(GetDesktopWindow)
                 Select Case WindowsVisibleOnly
                     Case False
-                        If GetWindowInfo(hwDC, FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                        If GetWindowInfo(hWnd, FolderAlleUserSettings, WindowText, SerchOption) = True Then
                             Return True
                         End If
                     Case True
-                        If IsWindowVisible(hwDC) <> 0 Then
-                            If GetWindowInfo(hwDC, FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                        If IsWindowVisible(hWnd) <> 0 Then
+                            If GetWindowInfo(hWnd, FolderAlleUserSettings, WindowText, SerchOption) = True Then
                                 Return True
                             End If
                         End If
                 End Select
                 ' MeWindow is late bound and must expose a Handle that returns an IntPtr. The walk
                 ' ends when GetWindow returns 0.
-                hwDC = GetWindow(MeWindow.Handle.ToInt32, GW_HWNDFIRST)
+                hWnd = GetWindow(MeWindow.Handle.ToInt32, GW_HWNDFIRST)
                 Do
                     Select Case WindowsVisibleOnly
                         Case False
-                            If GetWindowInfo(hwDC, FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                            If GetWindowInfo(hWnd, FolderAlleUserSettings, WindowText, SerchOption) = True Then
                                 Return True
                             End If
                         Case True
-                            If IsWindowVisible(hwDC) <> 0 Then
-                                If GetWindowInfo(hwDC, FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                            If IsWindowVisible(hWnd) <> 0 Then
+                                If GetWindowInfo(hWnd, FolderAlleUserSettings, WindowText, SerchOption) = True Then
                                     Return True
                                 End If
                             End If
                     End Select
                     ' Nächstes Fenster abrufen
-                    hwDC = GetWindow(hwDC, GW_HWNDNEXT)
-                Loop While Not hwDC = 0
+                    hWnd = GetWindow(hWnd, GW_HWNDNEXT)
+                Loop While Not hWnd = 0
             Else
                 Dim WindowsCoordinates As New ScreenCoordinates
                 ' The bounds start out of range so that the first screen's values always replace
@@ -134,16 +134,16 @@ Module mdlWindows
                 ' 1040 area gives 20 by 105, which is 2100 samples.
                 For I As Integer = WindowsCoordinates.X.Start To WindowsCoordinates.X.Ende Step 200
                     For K As Integer = WindowsCoordinates.Y.Start To WindowsCoordinates.Y.Ende Step 10
-                        Dim hwDC As IntPtr = WindowFromPoint(I, K)
+                        Dim hWnd As IntPtr = WindowFromPoint(I, K)
                         Select Case WindowsVisibleOnly
                             Case True
-                                If IsWindowVisible(CLng(hwDC)) <> 0 Then
-                                    If GetWindowInfo(CInt(hwDC), FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                                If IsWindowVisible(CInt(hWnd)) <> 0 Then
+                                    If GetWindowInfo(CInt(hWnd), FolderAlleUserSettings, WindowText, SerchOption) = True Then
                                         Return True
                                     End If
                                 End If
                             Case False
-                                If GetWindowInfo(CInt(hwDC), FolderAlleUserSettings, WindowText, SerchOption) = True Then
+                                If GetWindowInfo(CInt(hWnd), FolderAlleUserSettings, WindowText, SerchOption) = True Then
                                     Return True
                                 End If
                         End Select
