@@ -45,16 +45,16 @@ Public Class DGV
             SetupDgv.RowsDefaultCellStyle.ForeColor = MyDGVParam.ForeColor
             ' If Open Sans is not installed, the Font constructor falls back to a substitute
             ' family.
-            SetupDgv.Font = New Drawing.Font("Open Sans", CType(8.25, Single), CType(FontStyle.Regular, FontStyle))
-            SetupDgv.ColumnHeadersDefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(9.75, Single), System.Drawing.FontStyle.Bold)
-            SetupDgv.DefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(8.25, Single), CType(FontStyle.Regular, FontStyle))
-            SetupDgv.RowHeadersDefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(9.75, Single), System.Drawing.FontStyle.Regular)
-            SetupDgv.RowsDefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(8.25, Single), CType(FontStyle.Regular, FontStyle))
-            SetupDgv.RowTemplate.DefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(8.25, Single), CType(FontStyle.Regular, FontStyle))
+            SetupDgv.Font = New Drawing.Font("Open Sans", 8.25F, FontStyle.Regular)
+            SetupDgv.ColumnHeadersDefaultCellStyle.Font = New Drawing.Font("Open Sans", 9.75F, System.Drawing.FontStyle.Bold)
+            SetupDgv.DefaultCellStyle.Font = New Drawing.Font("Open Sans", 8.25F, FontStyle.Regular)
+            SetupDgv.RowHeadersDefaultCellStyle.Font = New Drawing.Font("Open Sans", 9.75F, System.Drawing.FontStyle.Regular)
+            SetupDgv.RowsDefaultCellStyle.Font = New Drawing.Font("Open Sans", 8.25F, FontStyle.Regular)
+            SetupDgv.RowTemplate.DefaultCellStyle.Font = New Drawing.Font("Open Sans", 8.25F, FontStyle.Regular)
 
             ' If this is False, any alternating style already on the grid stays as it is.
             If MyDGVParam.UseAlternativeRowDefaultCellStyle = True Then
-                SetupDgv.AlternatingRowsDefaultCellStyle.Font = New Drawing.Font("Open Sans", CType(8.25, Single), CType(FontStyle.Regular, FontStyle))
+                SetupDgv.AlternatingRowsDefaultCellStyle.Font = New Drawing.Font("Open Sans", 8.25F, FontStyle.Regular)
                 SetupDgv.AlternatingRowsDefaultCellStyle.BackColor = MyDGVParam.AlternateBackColor
                 SetupDgv.AlternatingRowsDefaultCellStyle.ForeColor = MyDGVParam.ForeColor
             End If

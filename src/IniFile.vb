@@ -111,7 +111,7 @@ Public Class IniFile
 			Dim strY As String = Today.Year.ToString.PadLeft(4, "0"c)
 
 			' "HH" gives the 24-hour hour, so morning and evening saves get different names.
-			Dim strH As String = Format(TimeOfDay, "HH").ToString.PadLeft(2, "0"c)
+			Dim strH As String = Format(TimeOfDay, "HH").PadLeft(2, "0"c)
 			Dim strMin As String = TimeOfDay.Minute.ToString.PadLeft(2, "0"c)
 			Dim strS As String = TimeOfDay.Second.ToString.PadLeft(2, "0"c)
 

@@ -566,8 +566,8 @@ Public Class TCPIPConnection
             If File.Exists(output.Supervisor.InstallationFolder & output.Supervisor.APPName & ".exe") Then
                 '1. Read from registry : Path to installationfolder and path to shared data  
                 '3. Get Version number and Create date of the supervisor application
-                output.Supervisor.sVersion = Me.GetApplicationData(output.Supervisor.InstallationFolder & output.Supervisor.APPName & ".exe", "Version").ToString
-                output.Supervisor.sDate = Me.GetApplicationData(output.Supervisor.InstallationFolder & output.Supervisor.APPName & ".exe", "Date").ToString
+                output.Supervisor.sVersion = Me.GetApplicationData(output.Supervisor.InstallationFolder & output.Supervisor.APPName & ".exe", "Version")
+                output.Supervisor.sDate = Me.GetApplicationData(output.Supervisor.InstallationFolder & output.Supervisor.APPName & ".exe", "Date")
 
                 '4. Get Folder of All user AppData
                 output.Supervisor.AllUserSettingsFolder = PathFolderAlleUserEinstellungen("Supervisor", "", Nothing)
@@ -581,8 +581,8 @@ Public Class TCPIPConnection
             If File.Exists(output.PresetAndMeasure.InstallationFolder & output.PresetAndMeasure.APPName & ".exe") Then
                 '1. Read from registry : Path to installationfolder and path to shared data  
                 '3. Get Version number and Create date of PCDMIS_Preset & Measure application
-                output.PresetAndMeasure.sVersion = Me.GetApplicationData(output.PresetAndMeasure.InstallationFolder & output.PresetAndMeasure.APPName & ".exe", "Version").ToString
-                output.PresetAndMeasure.sDate = Me.GetApplicationData(output.PresetAndMeasure.InstallationFolder & output.PresetAndMeasure.APPName & ".exe", "Date").ToString
+                output.PresetAndMeasure.sVersion = Me.GetApplicationData(output.PresetAndMeasure.InstallationFolder & output.PresetAndMeasure.APPName & ".exe", "Version")
+                output.PresetAndMeasure.sDate = Me.GetApplicationData(output.PresetAndMeasure.InstallationFolder & output.PresetAndMeasure.APPName & ".exe", "Date")
 
                 '4. Get Folder of All user AppData
                 output.PresetAndMeasure.AllUserSettingsFolder = PathFolderAlleUserEinstellungen("Preset And Measure", "", Nothing)
@@ -929,7 +929,7 @@ Public Class TCPIPConnection
                                                                          SettingValue,
                                                                          False,
                                                                          TemporaryProgramStartFileFullFilename, True)
-                                                                SettingValue = IniRead("Settings", "Type", SettingFile, CStr(3)) : IniWrite("Runsettings",
+                                                                SettingValue = IniRead("Settings", "Type", SettingFile, "3") : IniWrite("Runsettings",
                                                                          "Type",
                                                                          SettingValue,
                                                                          False,

@@ -855,7 +855,7 @@ Public Class UserAccessRights
             ' For "HKEY_CURRENT_USER\Software\X" (28 chars) the hive is 17 chars, so Mid starts at
             ' 19 and takes 10 chars, giving "Software\X". A bare hive name gives a negative
             ' length, Mid throws, and the outer Catch logs it before the box at the end.
-            Dim RelativMainKey As String = Mid(Directory, SplittedDirectory(0).ToString.Length + 2, Directory.ToString.Length - SplittedDirectory(0).ToString.Length - 1)
+            Dim RelativMainKey As String = Mid(Directory, SplittedDirectory(0).ToString.Length + 2, Directory.Length - SplittedDirectory(0).ToString.Length - 1)
             ' Only these five full hive names are recognised. Any other first part leaves CurKey
             ' Nothing, and the call below fails into the "No permissions" box.
             Select Case SplittedDirectory(0)
@@ -895,7 +895,7 @@ Public Class UserAccessRights
             Dim CurKey As Microsoft.Win32.RegistryKey = Nothing
             SplittedDirectory = Split(Directory, "\")
             myFolderAlleUserSettings = FolderAlleUserSettings
-            Dim RelativMainKey As String = Mid(Directory, SplittedDirectory(0).ToString.Length + 2, Directory.ToString.Length - SplittedDirectory(0).ToString.Length - 1)
+            Dim RelativMainKey As String = Mid(Directory, SplittedDirectory(0).ToString.Length + 2, Directory.Length - SplittedDirectory(0).ToString.Length - 1)
             Select Case SplittedDirectory(0)
                 Case "HKEY_CLASSES_ROOT"
                     CurKey = Microsoft.Win32.Registry.ClassesRoot

@@ -226,9 +226,9 @@ Module mdlFunktionen
             For x As Integer = 0 To ListArrStrgNew.Count - 1
                 Select Case IsNothing(EntryString)
                     Case False
-                        EntryString = EntryString & vbCrLf & ListArrStrgNew.Item(x).ToString
+                        EntryString = EntryString & vbCrLf & ListArrStrgNew.Item(x)
                     Case True
-                        EntryString = EntryString & ListArrStrgNew.Item(x).ToString
+                        EntryString = EntryString & ListArrStrgNew.Item(x)
                 End Select
             Next
 
@@ -247,7 +247,7 @@ Module mdlFunktionen
             ' With no folder given, the log goes to CommonDocuments\Hexagon\. That folder must
             ' already exist, otherwise opening the file fails.
             If FolderAlleUserSettings = "" Then
-                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\"
+                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\"
             End If
             ' A trailing backslash is ensured so "Debug.txt" is appended as a file inside the
             ' folder.
@@ -266,7 +266,7 @@ Module mdlFunktionen
             ' Append mode creates Debug.txt if needed and never truncates earlier entries.
             FileOpen(fileNummer, FolderAlleUserSettings & "Debug.txt", OpenMode.Append)
             ' Each entry is a "dd.MM.yyyy    HH:mm:ss" line followed by the message.
-            PrintLine(fileNummer, Format(Today, "dd.MM.yyyy").ToString & "    " & Format(TimeOfDay, "HH:mm:ss").ToString)
+            PrintLine(fileNummer, Format(Today, "dd.MM.yyyy") & "    " & Format(TimeOfDay, "HH:mm:ss"))
             PrintLine(fileNummer, MessageString)
             FileClose(fileNummer)
 
@@ -288,36 +288,36 @@ Module mdlFunktionen
                     ' The default is kept only so the catch block and the final return have a
                     ' usable folder. The normal branches return their own paths.
                     If FolderAlleUserSettings = "" Then
-                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
+                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
                     End If
                     Select Case True
                         ' Both the "Planner" and "Planer" spellings are probed, in this order. If
                         ' none exists, the "Planer" path under CommonDocuments\Hexagon is
                         ' returned.
-                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\")
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
-                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\")
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\"
-                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure-Inspection Planer\")
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure-Inspection Planer\"
-                        Case Not Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure-Inspection Planer\")
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\"
+                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\")
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
+                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\")
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\"
+                        Case Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS_Preset & Measure-Inspection Planer\")
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS_Preset & Measure-Inspection Planer\"
+                        Case Not Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS_Preset & Measure-Inspection Planer\")
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planer\"
                         Case Else
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure-Inspection Planner\"
                     End Select
                 Case "Operator Interface"
                     If FolderAlleUserSettings = "" Then
-                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
+                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS-Operator Interface\"
                     End If
-                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\")
+                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS-Operator Interface\")
                     If PathFolderExist Then
-                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
+                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS-Operator Interface\"
                     Else
-                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS-Operator Interface\")
+                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS-Operator Interface\")
                         If PathFolderExist Then
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS-Operator Interface\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS-Operator Interface\"
                         ElseIf Not PathFolderExist Then
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS-Operator Interface\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS-Operator Interface\"
                         End If
                     End If
                 Case "Supervisor"
@@ -337,61 +337,61 @@ Module mdlFunktionen
                                 ' that it exists.
                                 Case Is < 2026
                                     If FolderAlleUserSettings = "" Then
-                                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
+                                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\"
                                     End If
-                                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\")
+                                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\")
                                     If PathFolderExist Then
-                                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
+                                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\"
                                     Else
-                                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\")
+                                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Welnovia_CMM_Supervisor\")
                                         If PathFolderExist Then
-                                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\"
+                                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Welnovia_CMM_Supervisor\"
                                         ElseIf Not PathFolderExist Then
                                             ' This fallback is the general Hexagon folder, not a
                                             ' Supervisor subfolder like the other branches.
-                                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\"
+                                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\"
                                         End If
                                     End If
                                 Case Is >= 2026
                                     If FolderAlleUserSettings = "" Then
-                                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                                     End If
-                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                             End Select
                         Case "Welnovia_CMM_Supervisor"
                             If FolderAlleUserSettings = "" Then
-                                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
+                                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\"
                             End If
-                            PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\")
+                            PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\")
                             If PathFolderExist Then
-                                Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
+                                Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\"
                             Else
-                                PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\")
+                                PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Welnovia_CMM_Supervisor\")
                                 If PathFolderExist Then
-                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\Welnovia_CMM_Supervisor\"
+                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Welnovia_CMM_Supervisor\"
                                 ElseIf Not PathFolderExist Then
-                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Welnovia_CMM_Supervisor\"
+                                    Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Welnovia_CMM_Supervisor\"
                                 End If
                             End If
                         Case Else
                             If FolderAlleUserSettings = "" Then
-                                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                                FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                             End If
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                     End Select
                 Case "Preset And Measure"
                     If FolderAlleUserSettings = "" Then
-                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                        FolderAlleUserSettings = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                     End If
-                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\")
+                    PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\")
                     If PathFolderExist Then
-                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                     Else
-                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure\")
+                        PathFolderExist = Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS_Preset & Measure\")
                         If PathFolderExist Then
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToString & "\PCDMIS_Preset & Measure\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\PCDMIS_Preset & Measure\"
                         ElseIf Not PathFolderExist Then
-                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments).ToString & "\Hexagon\PCDMIS_Preset & Measure\"
+                            Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) & "\Hexagon\PCDMIS_Preset & Measure\"
                         End If
                     End If
                 Case Else
