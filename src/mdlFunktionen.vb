@@ -177,7 +177,7 @@ Module mdlFunktionen
     Public Function StringErgaenzen(ByVal FolderAlleUserSettings As String, ByVal EingangsdatenValue As String) As String
         Try
             Dim ValueNew As String = EingangsdatenValue
-            For i As Integer = 1 To 50 - EingangsdatenValue.Length
+            For i As Integer = 1 To StringsLaenge - EingangsdatenValue.Length
                 ValueNew = ValueNew & " "
             Next
             Return ValueNew
