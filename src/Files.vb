@@ -492,13 +492,14 @@ Public Class Files
 
                             ' Lines are separated on CRLF only, which is the line ending this
                             ' class writes.
-                            For LineString As Integer = 0 To Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary).Length - 1
-                                Dim MyLine As String = Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)(LineString)
+                            Dim Lines() As String = Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)
+                            For LineString As Integer = 0 To Lines.Length - 1
+                                Dim MyLine As String = Lines(LineString)
                                 ' Every line is kept, comment and blank lines included, but for
                                 ' the empty part after the last CRLF.
-                                If MyLine <> "" Or LineString < Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary).Length - 1 Then
+                                If MyLine <> "" Or LineString < Lines.Length - 1 Then
                                     ' In die StringListe laden
-                                    FileStringList.Add(Split(MyUTF8, vbCrLf, -1, CompareMethod.Binary)(LineString))
+                                    FileStringList.Add(MyLine)
                                 End If
                             Next
 

@@ -10,9 +10,7 @@ Public Class PcDmisProcess
     Public Sub New(Optional ByVal LockID As String = Nothing)
         Environment.SetEnvironmentVariable("PCDLRN_LOCKID", LockID)
         Program = Process.Start(New ProcessStartInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PCDLRN")) With {.UseShellExecute = False})
-        Do Until Process.GetProcessesByName("PCDLRN").Length > 0
-            Threading.Thread.Sleep(50)
-        Loop
+        Assert.True(MeasuringApplicationProcess.WaitFor(Function() Process.GetProcessesByName("PCDLRN").Length > 0))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
